@@ -1,0 +1,30 @@
+Imports System
+
+Public Class clsTShortcut
+
+    Public Function CreateWrichAppShortcut(ByVal strExeFile As String, ByVal strExeDesc As String) As Integer
+        Return CreateShortcut("微利系列软件", strExeFile, strExeDesc)
+    End Function
+
+    Private Function CreateShortcut(ByVal strDeskApp As String, ByVal strExeFile As String, ByVal strExeDesc As String) As Integer
+
+
+        Dim strTargetPath As String
+
+        strTargetPath = My.Application.Info.DirectoryPath & "\" & strExeFile
+        strTargetPath = strTargetPath.ToLower.Replace("diska", "")
+        strTargetPath = strTargetPath.ToLower.Replace("diskb", "")
+
+        With CreateObject("Wscript.shell")
+
+            Dim link As Object = .SpecialFolders("Desktop") + "\" + strDeskApp + "\" + strExeDesc + ".lnk"
+            Dim wsh As Object = .CreateShortcut(link)
+
+            wsh.TargetPath = strTargetPath
+            wsh.Save()
+
+        End With
+
+    End Function
+
+End Class

@@ -1,0 +1,19 @@
+Imports System
+
+Public Class clsTSms
+
+    Public Shared Function IsValidMobile(ByVal strMobile As String) As Boolean
+
+        IsValidMobile = False
+
+        If strMobile.Length = 13 And IsNumeric(strMobile) Then
+            Return True
+        End If
+
+        If strMobile.StartsWith("+86") Or strMobile.StartsWith("86") Then
+            Return True
+        End If
+
+    End Function
+
+End Class

@@ -345,7 +345,7 @@ Public Class clsTChFileStr
                 strFile = strXFile.ToUpper
                 Select Case strPosType
                     '右侧为匹配位置
-                    Case EStrPosType.E_LASTMATCH
+                    Case EStrPosType.EndPos
                         If strFile.EndsWith(strOldFileStr.ToUpper) Then
                             Dim strNewFName As String
                             ' The new name is built from the upper-cased path, so the unchanged
@@ -362,7 +362,7 @@ Public Class clsTChFileStr
                         End If
 
                         '中间为匹配位置
-                    Case EStrPosType.E_MIDDLEPOS
+                    Case EStrPosType.MidPos
                         If strFile.IndexOf(strOldFileStr.ToUpper) >= 0 Then
                             Dim strNewFName As String
                             strNewFName = strFile.Replace(strOldFileStr.ToUpper, _
@@ -372,7 +372,7 @@ Public Class clsTChFileStr
                         End If
 
                         '左侧为匹配位置
-                    Case EStrPosType.E_FIRSTMATCH
+                    Case EStrPosType.StartPos
                         If strFile.StartsWith(strOldFileStr.ToUpper) Then
                             Dim strNewFName As String
                             strNewFName = strFile.Replace(strOldFileStr.ToUpper, _

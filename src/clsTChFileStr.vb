@@ -290,10 +290,7 @@ Public Class clsTChFileStr
                 Dim strFiles() As String = Directory.GetFiles(strPathXX)
 
                 For Each strFile As String In strFiles
-                    ' Windows file names are case-insensitive, so the upper-cased path still opens
-                    ' the same file.
-                    strFile = strFile.ToUpper
-                    If strFile.EndsWith(strPat) Then
+                    If strFile.ToUpper.EndsWith(strPat) Then
                         ReplaceFileContent(strFile, strOldStr, strNewStr)
                     End If
                 Next
@@ -313,9 +310,9 @@ Public Class clsTChFileStr
 #Region "替换文件名"
 
     ''' <summary>
-    ''' Renames files in every subfolder of strPath. Matching runs on the full upper-cased path, so
-    ''' E_FIRSTMATCH must match from the drive letter and E_MIDDLEPOS also replaces matches inside
-    ''' folder names.
+    ''' Renames files in every subfolder of strPath. Matching runs on the full path without regard
+    ''' to case, so StartPos must match from the root and MidPos also replaces matches inside
+    ''' folder names. The new name keeps the case of the rest of the path.
     ''' </summary>
     Public Function ReplacePathFName(ByVal strPath As String, ByVal strOldFileStr As String, _
                                     ByVal strNewFileStr As String, _
@@ -348,37 +345,36 @@ Public Class clsTChFileStr
                     Case EStrPosType.EndPos
                         If strFile.EndsWith(strOldFileStr.ToUpper) Then
                             Dim strNewFName As String
-                            ' The new name is built from the upper-cased path, so the unchanged
-                            ' part ends up upper case. Example: "C:\A\x.txt" with old ".TXT" and
-                            ' new ".bak" becomes "C:\A\X.bak".
-                            strNewFName = strFile.Remove(strFile.Length - strOldFileStr.Length, _
+                            ' Example: "C:\A\x.txt" with old ".TXT" and new ".bak" becomes
+                            ' "C:\A\x.bak".
+                            strNewFName = strXFile.Remove(strXFile.Length - strOldFileStr.Length, _
                                                               strOldFileStr.Length) & _
                                                               strNewFileStr
                             ' A failed move stops the whole run, with earlier renames already
                             ' done.
-                            File.Move(strFile, strNewFName)
+                            File.Move(strXFile, strNewFName)
                             ' Each entry is "old->new", keyed by the running count.
-                            retHT.Add(retHT.Count, strFile & "->" & strNewFName)
+                            retHT.Add(retHT.Count, strXFile & "->" & strNewFName)
                         End If
 
                         '中间为匹配位置
                     Case EStrPosType.MidPos
                         If strFile.IndexOf(strOldFileStr.ToUpper) >= 0 Then
                             Dim strNewFName As String
-                            strNewFName = strFile.Replace(strOldFileStr.ToUpper, _
-                                                              strNewFileStr)
-                            File.Move(strFile, strNewFName)
-                            retHT.Add(retHT.Count, strFile & "->" & strNewFName)
+                            strNewFName = Replace(strXFile, strOldFileStr, strNewFileStr, _
+                                                  Compare:=CompareMethod.Text)
+                            File.Move(strXFile, strNewFName)
+                            retHT.Add(retHT.Count, strXFile & "->" & strNewFName)
                         End If
 
                         '左侧为匹配位置
                     Case EStrPosType.StartPos
                         If strFile.StartsWith(strOldFileStr.ToUpper) Then
                             Dim strNewFName As String
-                            strNewFName = strFile.Replace(strOldFileStr.ToUpper, _
-                                                              strNewFileStr)
-                            File.Move(strFile, strNewFName)
-                            retHT.Add(retHT.Count, strFile & "->" & strNewFName)
+                            strNewFName = Replace(strXFile, strOldFileStr, strNewFileStr, _
+                                                  Compare:=CompareMethod.Text)
+                            File.Move(strXFile, strNewFName)
+                            retHT.Add(retHT.Count, strXFile & "->" & strNewFName)
                         End If
                 End Select
             Next
@@ -569,7 +565,6 @@ Public Class clsTChFileStr
                 Dim strFiles() As String = Directory.GetFiles(strPathFolder, "*.vb")
 
                 For Each strFile As String In strFiles
-                    strFile = strFile.ToUpper
                     InsertFileCodeNote(strFile, strNextStr, strInsertStr)
                 Next
                 Console.WriteLine(hasDirs.Item(index))
@@ -660,7 +655,6 @@ Public Class clsTChFileStr
                 Dim strFiles() As String = Directory.GetFiles(strPathFolder, "*.vb")
 
                 For Each strFile As String In strFiles
-                    strFile = strFile.ToUpper
                     retHT.Add(retHT.Count, GetFileCodeNote(strFile))
                 Next
                 Console.WriteLine(hasDirs.Item(index))

@@ -194,7 +194,6 @@ Public Class clsTCodeNote
                 Dim strFiles() As String = Directory.GetFiles(strPathFolder, "*.vb")
 
                 For Each strFile As String In strFiles
-                    strFile = strFile.ToUpper
                     hasNotesIn = GetNoteB(strFile)
                     For i = 0 To hasNotesIn.Count - 1
                         hasNotesEx.Add(hasNotesEx.Count, hasNotesIn.Item(i))

@@ -79,9 +79,9 @@ Public Class clsTConfig
         Dim dllPath As String = Assembly.GetCallingAssembly.Location
         dllPath = Path.GetDirectoryName(dllPath)
 
-        ' The path is lowercased, and "diska" or "diskb" is removed wherever it occurs.
-        dllPath = dllPath.ToLower.Replace("diska", "")
-        dllPath = dllPath.ToLower.Replace("diskb", "")
+        ' "diska" or "diskb" is removed wherever it occurs, in any case.
+        dllPath = Replace(dllPath, "diska", "", Compare:=CompareMethod.Text)
+        dllPath = Replace(dllPath, "diskb", "", Compare:=CompareMethod.Text)
         Me.ConfigPathFile = dllPath & "\jalderix.config"
 
         ' Changing ConfigPathFile later does not reopen config.

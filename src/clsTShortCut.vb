@@ -12,8 +12,8 @@ Public Class clsTShortcut
         Dim strTargetPath As String
 
         strTargetPath = My.Application.Info.DirectoryPath & "\" & strExeFile
-        strTargetPath = strTargetPath.ToLower.Replace("diska", "")
-        strTargetPath = strTargetPath.ToLower.Replace("diskb", "")
+        strTargetPath = Replace(strTargetPath, "diska", "", Compare:=CompareMethod.Text)
+        strTargetPath = Replace(strTargetPath, "diskb", "", Compare:=CompareMethod.Text)
 
         With CreateObject("Wscript.shell")
 

@@ -20,11 +20,11 @@ Public Class clsTTrace
         strErrorTraceFile = ""
         strTraceFile = ""
 
-        ' The whole path is lowercased and "diska"/"diskb" are removed anywhere in it. For
-        ' example, "c:\app\diska" becomes "c:\app\", so both folders share one log folder.
+        ' "diska"/"diskb" are removed anywhere in the path, in any case. For example,
+        ' "c:\App\DiskA" becomes "c:\App\", so both folders share one log folder.
         strRootPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetCallingAssembly.Location)
-        strRootPath = strRootPath.ToLower.Replace("diska", "")
-        strRootPath = strRootPath.ToLower.Replace("diskb", "")
+        strRootPath = Replace(strRootPath, "diska", "", Compare:=CompareMethod.Text)
+        strRootPath = Replace(strRootPath, "diskb", "", Compare:=CompareMethod.Text)
 
         strLogPath = strRootPath & "\log"
 

@@ -56,7 +56,7 @@ Public Class clsTBinary
                 If objValue.GetType Is Type.GetType("System.String") Then
                     Dim strx As String = CStr(objValue)
                     Dim chrx(hasFieldsLen(j)) As Char
-                    chrx = strx.ToCharArray
+                    chrx = Left(strx, hasFieldsLen(j)).PadRight(hasFieldsLen(j)).ToCharArray
                     Dim ebyte() As Byte
                     For k = 0 To chrx.Length - 1
                         ebyte = BitConverter.GetBytes(chrx(k))
@@ -105,7 +105,7 @@ Public Class clsTBinary
                     tempVal = DateTime.FromOADate(BitConverter.ToDouble(tempByte, 0))
                 ElseIf tmpCol.DataType.Name = "Decimal" Then
                     readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
-                    tempVal = BitConverter.ToInt32(tempByte, 0)
+                    tempVal = BitConverter.ToSingle(tempByte, 0)
                 ElseIf tmpCol.DataType.Name = "Int16" Then
                     readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                     tempVal = BitConverter.ToInt16(tempByte, 0)

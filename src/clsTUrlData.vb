@@ -27,7 +27,7 @@ Public Class clsTUrlData
         Dim intRow As Integer
         For intRow = 0 To alUrlTableStr.Count - 1
 
-            Dim dsone As New DataSet
+            Dim dsone As DataSet = dsIn.Clone
 
             dsIn.Merge(GetTableDataSetOne(alUrlTableStr(intRow), dsone))
 
@@ -88,22 +88,24 @@ Public Class clsTUrlData
         Dim i1, i2, i3 As Integer
 
         alTableRow = GetTableRow(strTableValue)
+        ' Text without rows, such as what follows the last table, adds nothing.
+        If alTableRow.Count = 0 Then Return dsIn
         ' Row 0 is the header. Its cells only set captions of existing columns by position, so
         ' table 0 must already have at least as many columns as cells.
-        Dim str1 As String = alTableRow(0).Text
+        Dim str1 As String = alTableRow(0)
 
         alTableRowCol = GetTableRowCol(str1) '先获取字段
 
         For i = 0 To alTableRowCol.Count - 1
-            dsIn.Tables(0).Columns(i).Caption = alTableRowCol(i).Text
+            dsIn.Tables(0).Columns(i).Caption = alTableRowCol(i)
         Next
         For i1 = 1 To alTableRow.Count - 1
-            str1 = alTableRow(i1).Text
+            str1 = alTableRow(i1)
             alTableRowCol = GetTableRowCol(str1)
 
             drNew = dsIn.Tables(0).NewRow
             For i2 = 0 To alTableRowCol.Count - 1
-                drNew(i2) = alTableRowCol(i2).Text
+                drNew(i2) = alTableRowCol(i2)
             Next
             dsIn.Tables(0).Rows.Add(drNew)
         Next
@@ -241,10 +243,10 @@ Public Class clsTUrlData
         ' Throws ArgumentOutOfRangeException when strStart does not occur in the page.
         strTemp1 = strTemp.Substring(strTemp.IndexOf(strStart))
 
-        ' The lazy match ends at the first "</div>", so a nested div cuts the block short. With no
-        ' div, the whole page is returned unchanged.
+        ' The first div from strStart on is read. The lazy match ends at the first "</div>", so a
+        ' nested div cuts the block short. With no div, the page from strStart on is returned.
         strTemp2 = System.Text.RegularExpressions.Regex.Replace( _
-               strTemp, "[\s\S]*?(?<div><div[\s>][\s\S]*?</div>)[\s\S]*", _
+               strTemp1, "[\s\S]*?(?<div><div[\s>][\s\S]*?</div>)[\s\S]*", _
                "${div}", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         Return strTemp2
     End Function

@@ -40,7 +40,7 @@ Public Class clsTOdbc
 
     Public Sub ConnToODBC(ByVal strDSN As String, ByVal strUserID As String, ByVal strDataBase As String)
         Dim strConnection As String
-        strConnection = "Provider=MSDASQL.1;Persist Security Info=False;User ID=" + strUserID + ";Data Source=" + _
+        strConnection = "DSN=" + strDSN + ";Provider=MSDASQL.1;Persist Security Info=False;User ID=" + strUserID + ";Data Source=" + _
             strDSN + ";Extended Properties='DSN=" + strDSN + ";UID=" + strUserID + ";DATABASE=" + strDataBase + _
             ";APP=YDAPP;WSID=SRV;Network=YDNET;Trusted_Connection=Yes';Initial Catalog=" + strDataBase
         cnnData.ConnectionString = strConnection

@@ -105,13 +105,9 @@ Public Class clsTPosPrint
                 Me.pd = New PrintDocument
             End If
 
-            For i As Int32 = 0 To strContent.Length - 1
-
-                strPrint = strContent.Chars(i)
-                Me.pd.DocumentName = "POS打印"
-                AddHandler Me.pd.PrintPage, AddressOf pd_PrintPage
-
-            Next
+            strPrint = strContent.ToString
+            Me.pd.DocumentName = "POS打印"
+            AddHandler Me.pd.PrintPage, AddressOf pd_PrintPage
 
             Me.pd.Print()
 

@@ -17,6 +17,14 @@ Module TestUtil
         Return strFile
     End Function
 
+    ''' <summary>
+    ''' An instance made without its constructor, for the OleDb classes' methods that use no
+    ''' field: Mono's OleDbConnection throws when it is made, and again when it is finalized.
+    ''' </summary>
+    Function WithoutOleDb(Of T)() As T
+        Return CType(Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(T)), T)
+    End Function
+
     ReadOnly Property GB2312 As Text.Encoding
         Get
             Return Text.Encoding.GetEncoding("GB2312")

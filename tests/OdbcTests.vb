@@ -9,7 +9,7 @@ Public Class OdbcTests
         Dim strIni As String = Put(strDir, "odbc.ini", "[pclass]" & vbLf & "Driver=SQLite3" & vbLf & "Database=" & Path.Combine(strDir, "shop.db") & vbLf)
         Environment.SetEnvironmentVariable("ODBCINI", strIni)
         Dim odbc As New clsTOdbc
-        odbc.ConnToODBC("pclass", "sa", "shop")
+        odbc.ConnToODBC("pclass", "sa", Path.Combine(strDir, "shop.db"))
         odbc.ExecuteSQL("create table goods (id integer primary key, name varchar(20))")
         Assert.Equal(1, odbc.ExecuteSQL("insert into goods (id, name) values (1, 'tea')"))
         Assert.Equal(-1, odbc.ExecuteSQL("insert into nowhere values (1)"))

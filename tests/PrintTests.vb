@@ -2,33 +2,37 @@ Imports System.IO
 Imports Xunit
 
 Public Class PrintTests
-    ''' <summary>Waits, at most a minute, for a PDF from the cups-pdf printer that holds strText.</summary>
-    Private Shared Function PdfTextWith(ByVal strText As String) As String
-        Dim strPdfDir As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
+    Private Shared ReadOnly PdfDir As String = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF")
+
+    Private Shared Function Pdfs() As String()
+        Return If(Directory.Exists(PdfDir), Directory.GetFiles(PdfDir, "*.pdf"), New String() {})
+    End Function
+
+    ''' <summary>Waits, at most a minute, for a PDF that was not in before, and returns its text.</summary>
+    Private Shared Function NewPdfText(ByVal before As String()) As String
         For i As Integer = 1 To 120
-            If Directory.Exists(strPdfDir) Then
-                For Each strPdf As String In Directory.GetFiles(strPdfDir, "*.pdf")
-                    Dim p As Process = Process.Start(New ProcessStartInfo("pdftotext", "-layout """ & strPdf & """ -") With {
-                        .UseShellExecute = False, .RedirectStandardOutput = True})
-                    Dim strOut As String = p.StandardOutput.ReadToEnd()
-                    p.WaitForExit()
-                    If strOut.Contains(strText) Then Return strOut
-                Next
-            End If
             Threading.Thread.Sleep(500)
+            Dim strPdf As String = Pdfs().Except(before).FirstOrDefault()
+            If strPdf IsNot Nothing Then
+                Threading.Thread.Sleep(500)
+                Dim p As Process = Process.Start(New ProcessStartInfo("pdftotext", "-layout """ & strPdf & """ -") With {
+                    .UseShellExecute = False, .RedirectStandardOutput = True})
+                Dim strOut As String = p.StandardOutput.ReadToEnd()
+                p.WaitForExit()
+                Return String.Join(vbLf, strOut.Split({vbLf, vbFormFeed}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim()))
+            End If
         Next
-        Return "(no PDF with " & strText & ")"
+        Return "(no new PDF)"
     End Function
 
     <Fact>
     Public Sub PrintsAReceiptAndAStringBuilder()
-        Dim strTag As String = Guid.NewGuid().ToString("N").Substring(0, 8)
-        Call New clsTPosPrint().PrintString("小票 receipt " & strTag & vbCrLf & "total 12.50", "LPT1")
-        Dim lines As String() = PdfTextWith(strTag).Split({vbLf}, StringSplitOptions.RemoveEmptyEntries).Select(Function(l) l.Trim()).Where(Function(l) l <> "").ToArray()
-        Assert.Equal({"小票 receipt " & strTag, "total 12.50"}, lines)
+        Dim before As String() = Pdfs()
+        Call New clsTPosPrint().PrintString("小票 receipt line 1" & vbCrLf & "total 12.50", "LPT1")
+        Assert.Equal("小票 receipt line 1" & vbLf & "total 12.50", NewPdfText(before))
 
-        Dim sb As New Text.StringBuilder("ABC receipt " & strTag & "b")
-        Call New clsTPosPrint().PrintStrings(sb, "LPT1")
-        Assert.Equal("ABC receipt " & strTag & "b", PdfTextWith(strTag & "b").Trim())
+        before = Pdfs()
+        Call New clsTPosPrint().PrintStrings(New Text.StringBuilder("ABC receipt"), "LPT1")
+        Assert.Equal("ABC receipt", NewPdfText(before))
     End Sub
 End Class

@@ -367,7 +367,8 @@ Public Class clsTMdf
     Public Function InA_NotInB(ByVal dsA As DataSet, ByVal dsB As DataSet) As DataSet
         Dim i As Integer
         For i = 0 To dsB.Tables(0).Rows.Count - 1
-            dsA.Tables(0).Rows.Remove(dsB.Tables(0).Rows(i))
+            Dim drA As DataRow = dsA.Tables(0).Rows.Find(dsB.Tables(0).Rows(i)(0))
+            If Not IsNothing(drA) Then dsA.Tables(0).Rows.Remove(drA)
         Next
         Return dsA
     End Function

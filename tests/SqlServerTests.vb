@@ -1,0 +1,132 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports Xunit
+
+''' <summary>clsTSql and clsTMdf against the SQL Server stand-in (stubs/TdsServer.vb).</summary>
+Public Class SqlServerTests
+    Implements IDisposable
+
+    Private ReadOnly server As New Stubs.TdsServer(Path.Combine(NewDir(), "shop.db"))
+    Private ReadOnly sql As New clsTSql
+    Private ReadOnly mdf As New clsTMdf
+
+    Public Sub New()
+        sql.ConnToSQLServer("127.0.0.1," & server.Port, "shop", "sa", "pw")
+        mdf.ConnToSQLServer("server=127.0.0.1," & server.Port & ";database=shop;uid=sa;pwd=pw")
+        sql.ExecuteSQL("create table goods (id integer primary key, name varchar(20), price float)")
+        sql.ExecuteSQLs(New ArrayList From {"insert into goods values (1, 'tea', 2.5)", "insert into goods values (2, 'rice', 4)", "insert into goods values (3, 'salt', null)"})
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        server.Dispose()
+    End Sub
+
+    <Fact>
+    Public Sub QueriesAndTopN()
+        For Each db As Object In {sql, mdf}
+            Dim t As DataTable = db.GetDataSet("select id, name, price from goods order by id", "goods").Tables("goods")
+            Assert.Equal({1L, "tea", 2.5}, t.Rows(0).ItemArray)
+            Assert.Equal(DBNull.Value, t.Rows(2)("price"))
+            Dim top As DataTable = db.GetTopNDataSet("select name from goods order by id", "g", 2).Tables(0)
+            Assert.Equal({"tea", "rice"}, top.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+            Assert.Null(db.GetDataSet("select * from nowhere", "x"))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub ExecutesStatementsAndBatches()
+        For Each db As Object In {sql, mdf}
+            Assert.Equal(1, db.ExecuteSQL("update goods set price = 3 where id = 1"))
+            Assert.Equal(-1, db.ExecuteSQL("update nowhere set a = 1"))
+            ' A failing statement is skipped; the others count.
+            Assert.Equal(2, db.ExecuteSQLs(New ArrayList From {"delete from goods where id = 3", "bad sql", "insert into goods values (3, 'salt', 1)"}))
+        Next
+        Assert.Equal(0, New clsTSql().ExecuteSQL("delete from goods"))
+    End Sub
+
+    <Fact>
+    Public Sub RunsAStoredProcedure()
+        sql.ExecuteSQL("create procedure dearer as update goods set price = price + 1 where price is not null")
+        Assert.Equal(2, sql.ExecuteProc("dearer"))
+        Assert.Equal(3.5, sql.GetDataSet("select price from goods where id = 1", "g").Tables(0).Rows(0)(0))
+        Assert.Equal(-1, sql.ExecuteProc("missing"))
+    End Sub
+
+    <Fact>
+    Public Sub InsertsADataRowAndReadsKeys()
+        Dim t As New DataTable("goods")
+        t.Columns.Add("id", GetType(Integer))
+        t.Columns.Add("name", GetType(String))
+        t.Columns.Add("price", GetType(Double))
+        Assert.Equal(1, sql.InsertData(t.Rows.Add(10, "O'Neil", 1.5)))
+        Assert.Equal(1, mdf.InsertData(t.Rows.Add(10, "seeded", 2), "id"))
+        Assert.Equal(-1, mdf.InsertData(t.Rows.Add(10, "again", 2)))
+        For Each db As Object In {sql, mdf}
+            Assert.Equal({"1", "2", "3", "10", "11"}, CType(db.GetKeyValues("goods", "id"), String()))
+            Assert.Null(db.GetKeyValues("nowhere", "id"))
+        Next
+        Assert.Equal("O'Neil", sql.GetDataSet("select name from goods where id = 10", "g").Tables(0).Rows(0)(0))
+    End Sub
+
+    <Fact>
+    Public Sub FillsAndUpdatesThroughADataAdapter()
+        For Each db As Object In {sql, mdf}
+            Dim cnn As New SqlConnection
+            Dim dap As New SqlDataAdapter("select id, name from goods", cnn)
+            dap.InsertCommand = New SqlCommand("insert into goods (id, name) values (@id, @name)", cnn)
+            dap.InsertCommand.Parameters.Add("@id", SqlDbType.Int, 0, "id")
+            dap.InsertCommand.Parameters.Add("@name", SqlDbType.NVarChar, 20, "name")
+            dap.UpdateCommand = New SqlCommand("update goods set name = @name where id = @id", cnn)
+            dap.UpdateCommand.Parameters.Add("@name", SqlDbType.NVarChar, 20, "name")
+            dap.UpdateCommand.Parameters.Add("@id", SqlDbType.Int, 0, "id")
+            Dim ds As DataSet = db.GetDs(cnn, dap, New DataSet, "id < 3")
+            Assert.Equal(2, ds.Tables(0).Rows.Count)
+            Assert.Equal("select id, name from goods", dap.SelectCommand.CommandText)
+            ds.Tables(0).Select("id = 2")(0)("name") = "米"
+            ds.Tables(0).Rows.Add(If(db Is sql, 20, 21), Nothing)
+            Assert.Same(ds, db.UpdateDs(cnn, dap, ds))
+            Assert.Equal("米", sql.GetDataSet("select name from goods where id = 2", "g").Tables(0).Rows(0)(0))
+            Assert.Equal(1, db.GetTopNDs(cnn, dap, New DataSet, 1, "id > 2").Tables(0).Rows.Count)
+        Next
+        Assert.Equal({"1", "2", "3", "20", "21"}, CType(sql.GetKeyValues("goods", "id"), String()))
+    End Sub
+
+    <Fact>
+    Public Sub CreatesAndAltersTables()
+        Assert.False(sql.IsExistTable("orders"))
+        Assert.Equal(1, sql.CreateTableByTableName("orders"))
+        Assert.True(sql.IsExistTable("orders"))
+        Assert.True(mdf.IsExistTable("orders"))
+        Assert.True(sql.IsExistTableColumn("orders", "CZID"))
+        Assert.False(sql.IsExistTableColumn("orders", "qty"))
+        Dim def As New clsTData.stTableDefine With {.strTableName = "orders", .strFieldName = "qty", .strTypeName = "advarchar", .strTypeLen = "10"}
+        sql.CreateTableColumnsByDefine(def)
+        Assert.True(sql.IsExistTableColumn("orders", "qty"))
+        sql.ExecuteSQL("insert into orders (CZID, qty) values ('a', '12')")
+        Assert.Equal("12", sql.GetDataSet("select qty from orders", "o").Tables(0).Rows(0)(0))
+        def.strTypeName = "adinteger"
+        sql.CreateTableColumnsByDefine(def)
+        Assert.Equal(12L, sql.GetDataSet("select qty from orders", "o").Tables(0).Rows(0)(0))
+        Assert.Equal(1, sql.CreateTableByTableName("orders"))
+    End Sub
+
+    <Fact>
+    Public Sub KeySetDifferenceAndIntersection()
+        For Each db As Object In {sql, mdf}
+            Dim a As DataSet = KeySet(1, 2, 3)
+            Dim b As DataSet = KeySet(2, 3, 4)
+            Assert.Equal({2, 3}, CType(db.InA_AndInB(a, b), DataSet).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+            Assert.Equal({1}, CType(db.InA_NotInB(a, b), DataSet).Tables(0).Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+        Next
+    End Sub
+
+    Private Shared Function KeySet(ParamArray keys As Integer()) As DataSet
+        Dim ds As New DataSet
+        Dim t As DataTable = ds.Tables.Add("k")
+        t.PrimaryKey = {t.Columns.Add("id", GetType(Integer))}
+        For Each k As Integer In keys
+            t.Rows.Add(k)
+        Next
+        Return ds
+    End Function
+End Class

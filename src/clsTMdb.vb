@@ -246,6 +246,7 @@ Public Class clsTMdb
         End If
 
         strSql = dapIn.SelectCommand.CommandText
+        Dim strSelect As String = dapIn.SelectCommand.CommandText
 
         'append if length>0
         If TopN > 0 Then
@@ -271,7 +272,7 @@ Public Class clsTMdb
             dapIn.Fill(dsIn)
 
             ' rm the where condition because the dapIn will accross call
-            dapIn.SelectCommand.CommandText = strSql
+            dapIn.SelectCommand.CommandText = strSelect
             dsOut = dsIn
 
         Catch ex As Exception

@@ -175,6 +175,7 @@ Public Class clsTMdf
         End If
         Dim SelectbkCommandText As String
         SelectbkCommandText = dapIn.SelectCommand.CommandText
+        Dim strSelect As String = dapIn.SelectCommand.CommandText
         If (TopN > 0) Then
             SelectbkCommandText = SelectbkCommandText.ToUpper.Replace("SELECT", "SELECT TOP " + TopN.ToString)
         End If
@@ -187,7 +188,7 @@ Public Class clsTMdf
             cnnIn.Open()
 
             dapIn.Fill(dsIn)
-            dapIn.SelectCommand.CommandText = SelectbkCommandText
+            dapIn.SelectCommand.CommandText = strSelect
             Return dsIn
         Catch ex As Exception
             clsTTrace.TraceError(ex)

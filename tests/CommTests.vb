@@ -114,3 +114,16 @@ Public Class CommTests
         Assert.False(clsTSms.IsValidMobile("abcdefghijklm"))
     End Sub
 End Class
+
+Public Class SafeTests
+    <Fact>
+    Public Sub EncryptionWithoutItsLibraryGivesMinusOne()
+        ' DES64.dll is a Windows library that this host cannot load: the calls end in their Catch.
+        Dim safe As New clsTSafe
+        Assert.Equal("", safe.EnCrypt("  "))
+        Assert.Equal("-1", safe.EnCrypt("abc"))
+        Assert.Equal("-1", safe.EnCryptSpmc("abc"))
+        Assert.Equal("-1", safe.DeCryptSpmc("abc"))
+        Assert.Equal("", safe.DeCryptSpmc(""))
+    End Sub
+End Class

@@ -87,6 +87,7 @@ Public Class SqlServerTests
             Assert.Same(ds, db.UpdateDs(cnn, dap, ds))
             Assert.Equal("米", sql.GetDataSet("select name from goods where id = 2", "g").Tables(0).Rows(0)(0))
             Assert.Equal(1, db.GetTopNDs(cnn, dap, New DataSet, 1, "id > 2").Tables(0).Rows.Count)
+            Assert.Equal("select id, name from goods", dap.SelectCommand.CommandText)
         Next
         Assert.Equal({"1", "2", "3", "20", "21"}, CType(sql.GetKeyValues("goods", "id"), String()))
     End Sub

@@ -493,10 +493,10 @@ Public Class clsTChFileStr
                             strTypeStr = strTypeStr.Replace("BYVAL", "").Trim
                             strTypeStr = strTypeStr.Replace("BYREF", "").Trim
                             strTypeStr = strTypeStr.Replace("OPTIONAL", "").Trim
-                            intRet = strTypeStr.IndexOf("AS")
+                            intRet = strTypeStr.IndexOf(" AS ")
                             If intRet > 0 Then
                                 '将移除了As后的参数名称分别存储到数组中
-                                strTypeStr = strTypeStr.Substring(0, intRet - 1).Trim
+                                strTypeStr = strTypeStr.Substring(0, intRet).Trim
                                 strTypeStr = strTypeStr.Trim & ": "
                             End If
                             strTypeStr = strTypeStr.Trim & ": "

@@ -130,6 +130,7 @@ Public Class clsTCodeNote
         For i = 0 To hshtRet.Count - 1
             Dim strNote() As String
             strNote = CStr(hshtRet.Item(i)).Split(vbCrLf)
+            fnNote = New FunctionNote
 
             For j = 0 To strNote.Length - 1
                 ' Only leading apostrophes are removed, so each stored field keeps its label, for
@@ -217,7 +218,7 @@ Public Class clsTCodeNote
 
     ''' <summary>
     ''' Same as AddNoteB with "///" headers, but it goes through InsertFileCodeNote, so parameter
-    ''' names are read the VB way: split at commas, name taken before "AS".
+    ''' names are read the VB way: split at commas, name taken before " AS ".
     ''' </summary>
     Public Sub AddNoteC(ByVal strFile As String, _
                        ByVal ntIn As NoteType)
@@ -249,7 +250,7 @@ Public Class clsTCodeNote
                 strNoteAdd &= "/// 返回值说明:" & vbCrLf
                 strNoteAdd &= "/// </summary>" & vbCrLf
             Case NoteType.NoteClass
-                strNoteFunc = "public Class "
+                strNoteFunc = "public class "
                 strNoteAdd &= "/// <summary>" & vbCrLf
                 strNoteAdd &= "/// 注释类型:类" & vbCrLf
                 strNoteAdd &= "/// 功能说明:" & vbCrLf

@@ -22,20 +22,30 @@ Public Class CodeNoteTests
         cn.AddPathNoteB(root)
         Assert.Equal(lines, File.ReadAllLines(vb, GB2312))
 
-        Dim cs As String = Put(root, "B.cs", "public static int F(int a)" & vbCrLf, GB2312)
+        Dim cs As String = Put(root, "B.cs", "public class Shop" & vbCrLf & "public static int F(int a)" & vbCrLf, GB2312)
+        cn.AddNoteC(cs, clsTCodeNote.NoteType.NoteClass)
         cn.AddNoteC(cs, clsTCodeNote.NoteType.NoteFunc)
         Dim csLines As String() = File.ReadAllLines(cs, GB2312)
-        Assert.Equal("/// 注释类型:函数", csLines(1))
+        Assert.Equal("/// 注释类型:类", csLines(1))
+        Assert.Equal("public class Shop", csLines(6))
+        Assert.Equal("/// 注释类型:函数", csLines(8))
         Assert.Equal("public static int F(int a)", csLines.Last())
     End Sub
 
     <Fact>
     Public Sub ReadsNotesBackAsRecords()
         Dim root As String = NewDir()
-        Dim vb As String = Put(root, Path.Combine("Lib", "M.vb"), "Public Function F(ByVal x As Integer) As Integer" & vbCrLf & "End Function" & vbCrLf, GB2312)
+        Dim vb As String = Put(root, Path.Combine("Lib", "M.vb"), "Public Function F(ByVal x As Integer) As Integer" & vbCrLf & "End Function" & vbCrLf &
+                               "Public Class Inner" & vbCrLf & "End Class" & vbCrLf, GB2312)
         cn.AddNoteB(vb, clsTCodeNote.NoteType.NoteFunc)
+        cn.AddNoteB(vb, clsTCodeNote.NoteType.NoteClass)
         Dim notes As Hashtable = cn.GetNoteB(vb)
-        Assert.Equal(1, notes.Count)
+        Assert.Equal(2, notes.Count)
+        ' The class header after the function's carries none of its fields.
+        Dim c As clsTCodeNote.FunctionNote = notes(1)
+        Assert.Equal("注释类型:类", c.NoteType)
+        Assert.Null(c.ParaDesc)
+        Assert.Null(c.RetDesc)
         Dim n As clsTCodeNote.FunctionNote = notes(0)
         Assert.Equal(vb, n.FileName)
         Assert.Equal("注释类型:函数", n.NoteType)
@@ -43,7 +53,7 @@ Public Class CodeNoteTests
         Assert.Equal("参数说明:X:: :", n.ParaDesc)
         Assert.Equal("Public Function F(ByVal x As Integer) As Integer", n.FuncDef)
         Dim all As Hashtable = cn.GetPathNoteB(root)
-        Assert.Equal(1, all.Count)
+        Assert.Equal(2, all.Count)
         Assert.Equal(n, all(0))
     End Sub
 End Class

@@ -83,11 +83,11 @@ Public Class FileToolsTests
         Assert.Equal({"' 头", "' 头", "Public Sub A()", "End Sub"}, File.ReadAllLines(f, GB2312))
 
         Dim vb As String = Put(root, Path.Combine("Code", "Mod.vb"),
-                               "Public Sub Foo(ByVal a As String, _" & vbCrLf & "  ByRef b As Integer)" & vbCrLf & "End Sub" & vbCrLf, GB2312)
+                               "Public Sub Foo(ByVal strBase As String, _" & vbCrLf & "  ByRef lastQty As Integer)" & vbCrLf & "End Sub" & vbCrLf, GB2312)
         Dim ht As Hashtable = ch.InsertPathCodeNote(root, "Public Sub", Header)
         Assert.Equal(Path.Combine(root, "Code"), ht(0))
         Dim lines As String() = File.ReadAllLines(vb, GB2312)
-        Assert.Equal({"''' <summary>", "''' 参数说明:A:: ;B:: :", "''' </summary>", "Public Sub Foo(ByVal a As String, _"}, lines.Take(4))
+        Assert.Equal({"''' <summary>", "''' 参数说明:STRBASE:: ;LASTQTY:: :", "''' </summary>", "Public Sub Foo(ByVal strBase As String, _"}, lines.Take(4))
         ' A second run finds the header in place and adds none.
         ch.InsertPathCodeNote(root, "Public Sub", Header)
         Assert.Equal(lines, File.ReadAllLines(vb, GB2312))

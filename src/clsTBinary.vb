@@ -45,7 +45,7 @@ Public Class clsTBinary
         Dim objValue As Object
 
         Dim ecod As New System.Text.UTF8Encoding()
-        Dim tmpIntOut As New FileStream(strFileName, FileMode.OpenOrCreate)
+        Dim tmpIntOut As New FileStream(strFileName, FileMode.Create)
         Dim i As Integer, rowCounti As Integer = dsIn.Tables(0).Rows.Count
         Dim j As Integer, collCounti As Integer = hasFields.Count
         Dim k As Integer

@@ -35,5 +35,9 @@ Public Class BinaryTests
         Dim back As DataSet = bin.GetBinFileToDataset(f, ds.Clone(), fields, lens)
         Assert.Equal({"ab  ", 3, 2.5D, New DateTime(2024, 5, 6, 7, 8, 9)}, back.Tables(0).Rows(0).ItemArray)
         Assert.Equal({"long", -7, 4D, New DateTime(2001, 1, 2)}, back.Tables(0).Rows(1).ItemArray)
+        ' Written again over the longer file, it holds only the new rows.
+        t.Rows.RemoveAt(0)
+        bin.GetDatasetToBinFile(f, ds, fields, lens)
+        Assert.Equal(1, bin.GetBinFileToDataset(f, ds.Clone(), fields, lens).Tables(0).Rows.Count)
     End Sub
 End Class

@@ -30,6 +30,10 @@ Public Class clsTUrlData
             Dim dsone As DataSet = dsIn.Clone
 
             dsIn.Merge(GetTableDataSetOne(alUrlTableStr(intRow), dsone))
+            ' Merge does not carry captions over: the header row's captions go to the caller's columns.
+            For Each dc As DataColumn In dsone.Tables(0).Columns
+                dsIn.Tables(0).Columns(dc.Ordinal).Caption = dc.Caption
+            Next
 
         Next
         Return dsIn
@@ -47,14 +51,13 @@ Public Class clsTUrlData
 
         strUrlstartstr = strUrlStr.ToLower
         '很多网页有多张表
-        positionstart = strUrlstartstr.ToLower.IndexOf("<table", "<table".Length) '可能不是第一张
-        ' The search starts at index 6, so a "<table" in the first six characters is skipped. A
-        ' hit is therefore at least 6, and -1 means none.
+        positionstart = strUrlstartstr.ToLower.IndexOf("<table") '可能不是第一张
+        ' -1 means none.
         If positionstart > 0 Then
             lengthurl = strUrlStr.Length
 
-            ' Each pass takes the first complete table from the remainder and moves forward by
-            ' that table's text length. With no match, the regex returns the whole remainder,
+            ' Each pass takes the first complete table from the remainder and moves past the end
+            ' of that table. With no match, the regex returns the whole remainder,
             ' which ends the loop.
             Do While positionstart < lengthurl
 
@@ -64,7 +67,7 @@ Public Class clsTUrlData
                 strUrlTableStr = GetRegexString(strMyurlTableStr)
                 '得有一张完整的表
                 alMyUrlTable.Add(strUrlTableStr)
-                positionstart = positionstart + strUrlTableStr.Length
+                positionstart = positionstart + strMyurlTableStr.IndexOf(strUrlTableStr) + strUrlTableStr.Length
             Loop
 
             Return alMyUrlTable
@@ -116,8 +119,9 @@ Public Class clsTUrlData
         Dim alTableRow As New ArrayList
         Dim table, table1 As String
         Dim Firstpo, lastpo, therow As Integer
-        ' Lowercasing here also lowercases every cell value that is returned.
-        strTablValue = strTablValue.ToLower
+        ' Only the row and cell tags are lower-cased, so the cell values keep their case.
+        strTablValue = System.Text.RegularExpressions.Regex.Replace(strTablValue, "</?(tr|td|dl|dd)", _
+               Function(m) m.Value.ToLower, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
         table = "<tr"
         table1 = "</tr>"
         Firstpo = strTablValue.IndexOf(table)

@@ -33,13 +33,18 @@ Public Class UrlDataTests
 
     <Fact>
     Public Sub ReadsTheTableOfTheDivAfterTheStartText()
+        ' A table right after "<div>", then text, then a second table; tags in either case.
         Dim strPage As String = "<html><body><div>menu</div><p>price list</p>" & vbLf &
-            "<div>" & vbLf & "<table border=1><tr><td>name</td><td>price</td></tr>" &
-            "<tr><td>apple</td><td class=n>3.5</td></tr><tr><td>pear</td><td>4</td></tr></table></div></body></html>"
+            "<div><TABLE border=1><TR><TD>name</TD><td>price</td></TR><tr><td>SKU-AB12</td><td class=n>3.5</td></tr></TABLE>" &
+            "<p>and the second list, below, with fruit</p><table><tr><td>Item</td><td>Cost</td></tr>" &
+            "<tr><td>pear</td><td>4</td></tr><tr><td>fig</td><td>5</td></tr></table></div></body></html>"
         Dim ds As DataSet = New clsTUrlData().GetUrlDataSet(ServeOnce(strPage), "price", TwoColumns())
-        Assert.Equal(2, ds.Tables(0).Rows.Count)
-        Assert.Equal({"apple", "3.5"}, ds.Tables(0).Rows(0).ItemArray)
+        Assert.Equal(3, ds.Tables(0).Rows.Count)
+        Assert.Equal({"SKU-AB12", "3.5"}, ds.Tables(0).Rows(0).ItemArray)
         Assert.Equal({"pear", "4"}, ds.Tables(0).Rows(1).ItemArray)
+        Assert.Equal({"fig", "5"}, ds.Tables(0).Rows(2).ItemArray)
+        ' The last header row gives the caller's columns their captions.
+        Assert.Equal({"Item", "Cost"}, {ds.Tables(0).Columns(0).Caption, ds.Tables(0).Columns(1).Caption})
 
         ' No table after the start text: the set comes back cleared.
         Dim empty As DataSet = New clsTUrlData().GetUrlDataSet(ServeOnce("<div><table><tr><td>x</td></tr></table></div> price <div>none</div>"), "price", TwoColumns())

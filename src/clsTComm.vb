@@ -136,17 +136,17 @@ Public Class clsTComm
     ''' </summary>
     Public Function HtmlDiscode(ByVal strIn As String) As String
         Dim strOut As String = strIn
+        strOut = Replace(strOut, "<br>", Chr(10))
         strOut = Replace(strOut, "&nbsp;&nbsp;", " ")
         strOut = Replace(strOut, "&lt;", "<")
         strOut = Replace(strOut, "&gt;", ">")
-        strOut = Replace(strOut, "<br>", Chr(10))
         Return strOut
     End Function
 #End Region
 
     ''' <summary>
     ''' Lets through digits, including other Unicode number characters, ".", and control keys such
-    ''' as Backspace. Everything else is swallowed.
+    ''' as Backspace. Enter is swallowed and sends Tab instead. Everything else is swallowed.
     ''' </summary>
     Public Sub KeyPressLimitNum(ByVal e As KeyPressEventArgs)
         Dim bResult As Boolean
@@ -154,7 +154,7 @@ Public Class clsTComm
         If bResult = True Then Exit Sub
         bResult = e.KeyChar = ChrW(127) Or e.KeyChar = ChrW(7) Or e.KeyChar = ChrW(4) Or e.KeyChar = ChrW(19) Or e.KeyChar = "."
         If bResult = True Then Exit Sub
-        bResult = Char.IsControl(e.KeyChar)
+        bResult = Char.IsControl(e.KeyChar) And e.KeyChar <> ChrW(Keys.Enter)
         If bResult = True Then Exit Sub
         bResult = e.KeyChar = ChrW(Keys.Enter)
         If bResult = True Then
@@ -189,6 +189,10 @@ Public Class clsTComm
         Next
 
         If Not bHasKey Then
+            Dim xmlAdd As System.Xml.XmlElement = xmlDoc.CreateElement("add")
+            xmlAdd.SetAttribute("key", strKeyName)
+            xmlAdd.SetAttribute("value", strKeyValue)
+            xmlDoc("configuration")("appSettings").AppendChild(xmlAdd)
         End If
 
         xmlDoc.Save(strConfigFile)

@@ -42,7 +42,6 @@ Public Class clsTProcess
 
         Dim proc() As System.Diagnostics.Process
         Dim i As Integer
-        Dim iDeltaTime As Integer
         Dim p As System.Diagnostics.Process
         Dim tDeltaTime As TimeSpan
 
@@ -58,11 +57,9 @@ Public Class clsTProcess
 
             For Each p In proc
 
-                iDeltaTime = DateDiff(DateInterval.Second, CType(p.StartTime, DateTime), dStartTime)
-
                 tDeltaTime = p.StartTime.Subtract(dStartTime)
 
-                If iDeltaTime < 1 Or tDeltaTime.Milliseconds < 1000 Then
+                If tDeltaTime.TotalMilliseconds < 0 Then
                     p.Kill()
                     System.Console.WriteLine("EXCEL进程已关闭:" & p.Handle.ToString)
                     i = i + 1

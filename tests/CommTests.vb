@@ -56,16 +56,18 @@ Public Class CommTests
         Assert.Equal("a&nbsp;&nbsp;&lt;b&gt;" & vbCr & "<br>&", strHtml)
         Assert.Equal("a <b>" & vbCrLf & "&", comm.HtmlDiscode(strHtml))
         Assert.Equal("&nbsp;", comm.HtmlDiscode("&nbsp;"))
+        Assert.Equal("x<br>y", comm.HtmlDiscode(comm.HtmlEncode("x<br>y")))
     End Sub
 
     <Fact>
     Public Sub KeyFilterLetsOnlyNumbersThrough()
-        For Each c As Char In {"5"c, "."c, ChrW(8), ChrW(13), "٣"c}
+        For Each c As Char In {"5"c, "."c, ChrW(8), "٣"c}
             Dim e As New KeyPressEventArgs(c)
             comm.KeyPressLimitNum(e)
             Assert.False(e.Handled, "key " & AscW(c))
         Next
-        For Each c As Char In {"a"c, "-"c, " "c}
+        ' Enter is taken by its own branch, which moves on with Tab.
+        For Each c As Char In {"a"c, "-"c, " "c, ChrW(13)}
             Dim e As New KeyPressEventArgs(c)
             comm.KeyPressLimitNum(e)
             Assert.True(e.Handled, "key " & c)
@@ -81,7 +83,8 @@ Public Class CommTests
         comm.ModiConfig(f, "none", "x")
         Dim doc As New Xml.XmlDocument
         doc.Load(f)
-        Assert.Equal({"1", "新"}, doc.SelectNodes("//add/@value").Cast(Of Xml.XmlNode)().Select(Function(n) n.Value))
+        Assert.Equal({"1", "新", "x"}, doc.SelectNodes("//add/@value").Cast(Of Xml.XmlNode)().Select(Function(n) n.Value))
+        Assert.Equal("none", doc.SelectSingleNode("//add[@value='x']/@key").Value)
     End Sub
 
     <Fact>

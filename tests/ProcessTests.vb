@@ -27,7 +27,15 @@ Public Class ProcessTests
         Assert.Equal(2, Alive(procs))
         cls.KillAllExcel()
         Assert.Equal(0, Alive(procs))
+        ' Only the EXCEL started before the time is ended.
         procs = StartExcel(1)
+        Threading.Thread.Sleep(1500)
+        Dim tCut As Date = Now
+        Threading.Thread.Sleep(1500)
+        procs = procs.Concat(StartExcel(1)).ToArray()
+        Assert.Equal(1, cls.KillExcel(tCut))
+        Assert.Equal(1, Alive(procs))
+        Assert.False(procs(1).HasExited)
         Assert.Equal(1, cls.KillExcel(Now.AddMinutes(1)))
         Assert.Equal(0, Alive(procs))
         ' With no EXCEL left, nothing is ended.

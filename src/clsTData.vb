@@ -370,7 +370,7 @@ Public Class clsTData
             Case "addbtimestamp"
                 strTypeMsSql = "smalldatetime"
             Case "addecimal"
-                strTypeMsSql = "none"
+                strTypeMsSql = "decimal"
             Case "addouble"
                 strTypeMsSql = "float"
             Case "adguid"

@@ -199,8 +199,8 @@ Public Class clsTMdb
 
         Try
 
-            If cnnData.State = ConnectionState.Closed Then
-                cnnData.Open()
+            If cnnIn.State = ConnectionState.Closed Then
+                cnnIn.Open()
             End If
 
             'Now tell our Adapter to run its embedded SelectCommand,
@@ -263,8 +263,8 @@ Public Class clsTMdb
 
         Try
             dapIn.SelectCommand.CommandText = strSql
-            If cnnData.State = ConnectionState.Closed Then
-                cnnData.Open()
+            If cnnIn.State = ConnectionState.Closed Then
+                cnnIn.Open()
             End If
 
             'Now tell our Adapter to run its embedded SelectCommand,

@@ -311,10 +311,10 @@ Public Class clsTOleDbData
     Public Function GetDsObject(ByVal dsObject As Object, Optional ByVal strWhere As String = "") As Object
 
         dapData.SelectCommand.Connection = cnnData
-        If strWhere <> "" Then
-            dapData.SelectCommand.CommandText = "select * from " + dsObject.Tables(0).TableName + " where " + strWhere
-        ElseIf strWhere.ToLower.Trim Like "select%" Then
+        If strWhere.ToLower.Trim Like "select*" Then
             dapData.SelectCommand.CommandText = strWhere
+        ElseIf strWhere <> "" Then
+            dapData.SelectCommand.CommandText = "select * from " + dsObject.Tables(0).TableName + " where " + strWhere
         Else
             dapData.SelectCommand.CommandText = "select * from " + dsObject.Tables(0).TableName
         End If

@@ -219,8 +219,8 @@ Partial Public Class clsTSql
         End If
         Try
             '打开数据库
-            If cnnData.State = ConnectionState.Closed Then
-                cnnData.Open()
+            If cnnIn.State = ConnectionState.Closed Then
+                cnnIn.Open()
             End If
             dapIn.Fill(dsIn)
             dapIn.SelectCommand.CommandText = strSelect
@@ -252,8 +252,8 @@ Partial Public Class clsTSql
         Try
             dapIn.SelectCommand.CommandText = strSQL
             '打开数据库
-            If cnnData.State = ConnectionState.Closed Then
-                cnnData.Open()
+            If cnnIn.State = ConnectionState.Closed Then
+                cnnIn.Open()
             End If
             dapIn.Fill(dsIn)
             dapIn.SelectCommand.CommandText = strSelect

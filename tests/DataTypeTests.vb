@@ -29,7 +29,7 @@ Public Class DataTypeTests
         Assert.Equal("", d.GetDataTypeValue2Ado(" 20"))
         Assert.Equal("adnumeric", d.GetDataTypeMsSql2Ado("decimal"))
         Assert.Equal("decimal", d.GetDataTypeAdo2MsSql("adnumeric"))
-        Assert.Equal("none", d.GetDataTypeAdo2MsSql("addecimal"))
+        Assert.Equal("decimal", d.GetDataTypeAdo2MsSql("addecimal"))
         Assert.Equal("varchar", d.GetDataTypeAdo2MsSql("unknown"))
         Assert.Equal("adinteger", d.GetDataTypeOracle2Ado("int *"))
         Assert.Equal("", d.GetDataTypeOracle2Ado("int"))

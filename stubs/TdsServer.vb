@@ -55,6 +55,7 @@ Public Class TdsServer
     Private Sub Session(ByVal client As TcpClient)
         Using client
             Dim s As NetworkStream = client.GetStream()
+            Dim opts As New TdsOptions
             Try
                 Do
                     Dim iType As Integer
@@ -68,9 +69,9 @@ Public Class TdsServer
                             Login(w, msg)
                         Case &H1
                             Dim iHeaders As Integer = BitConverter.ToInt32(msg, 0)
-                            mDb.Execute(w, Encoding.Unicode.GetString(msg, iHeaders, msg.Length - iHeaders), Nothing, False)
+                            mDb.Execute(w, Encoding.Unicode.GetString(msg, iHeaders, msg.Length - iHeaders), Nothing, False, opts)
                         Case &H3
-                            Rpc(w, msg)
+                            Rpc(w, msg, opts)
                         Case &H6
                             w.Done(&H20, 0, 0)
                         Case Else
@@ -163,7 +164,7 @@ Public Class TdsServer
     End Sub
 
     ''' <summary>A stored procedure by name, or sp_executesql with its parameters.</summary>
-    Private Sub Rpc(ByVal w As TdsWriter, ByVal msg As Byte())
+    Private Sub Rpc(ByVal w As TdsWriter, ByVal msg As Byte(), ByVal opts As TdsOptions)
         Dim r As New TdsReader(msg, BitConverter.ToInt32(msg, 0))
         Dim iNameLen As Integer = r.Word()
         Dim strProc As String
@@ -181,9 +182,9 @@ Public Class TdsServer
                 params.Add(New KeyValuePair(Of String, Object)(strName, r.TypedValue()))
             End While
             If strProc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
-                mDb.Execute(w, CStr(params(0).Value), params.Skip(2).ToList(), True)
+                mDb.Execute(w, CStr(params(0).Value), params.Skip(2).ToList(), True, opts)
             Else
-                mDb.ExecuteProc(w, strProc)
+                mDb.ExecuteProc(w, strProc, opts)
             End If
         Catch ex As Exception
             w.ErrorToken(ex.Message)
@@ -312,6 +313,20 @@ Friend Class TdsReader
                 Dim b(15) As Byte
                 Array.Copy(Take(n - 1), b, n - 1)
                 Return New Decimal(BitConverter.ToInt32(b, 0), BitConverter.ToInt32(b, 4), BitConverter.ToInt32(b, 8), Not bPositive, CByte(iScale))
+            Case &H6F ' DATETIMN: days and 1/300 seconds, or smalldatetime's days and minutes
+                Byte1()
+                Dim n As Integer = Byte1()
+                If n = 0 Then Return DBNull.Value
+                Dim b As Byte() = Take(n)
+                If n = 4 Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
+                Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) / 0.3))
+            Case &H6E ' MONEYN: ten-thousandths, as 4 bytes or as the high then the low half of 8
+                Byte1()
+                Dim n As Integer = Byte1()
+                If n = 0 Then Return DBNull.Value
+                Dim b As Byte() = Take(n)
+                If n = 4 Then Return BitConverter.ToInt32(b, 0) / 10000D
+                Return ((CLng(BitConverter.ToInt32(b, 0)) << 32) Or BitConverter.ToUInt32(b, 4)) / 10000D
             Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD ' NVARCHAR, NCHAR, VARCHAR, CHAR, VARBINARY, BINARY
                 Dim iMax As Integer = Word()
                 If iType <> &HA5 And iType <> &HAD Then Take(5)

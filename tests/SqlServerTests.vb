@@ -25,10 +25,12 @@ Public Class SqlServerTests
     Public Sub QueriesAndTopN()
         For Each db As Object In {sql, mdf}
             Dim t As DataTable = db.GetDataSet("select id, name, price from goods order by id", "goods").Tables("goods")
-            Assert.Equal({1L, "tea", 2.5}, t.Rows(0).ItemArray)
+            Assert.Equal({1, "tea", 2.5}, t.Rows(0).ItemArray)
             Assert.Equal(DBNull.Value, t.Rows(2)("price"))
             Dim top As DataTable = db.GetTopNDataSet("select name from goods order by id", "g", 2).Tables(0)
             Assert.Equal({"tea", "rice"}, top.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
+            ' TopN upper-cases the whole statement; text compares without regard to case.
+            Assert.Equal("rice", db.GetTopNDataSet("select name from goods where name = 'rice'", "g", 1).Tables(0).Rows(0)(0))
             Assert.Null(db.GetDataSet("select * from nowhere", "x"))
         Next
     End Sub
@@ -42,6 +44,32 @@ Public Class SqlServerTests
             Assert.Equal(2, db.ExecuteSQLs(New ArrayList From {"delete from goods where id = 3", "bad sql", "insert into goods values (3, 'salt', 1)"}))
         Next
         Assert.Equal(0, New clsTSql().ExecuteSQL("delete from goods"))
+    End Sub
+
+    <Fact>
+    Public Sub KeepsTypesDatesAndChineseText()
+        sql.ExecuteSQL("create table stock (id int primary key, name nvarchar(20), day datetime, cost decimal(10,2))")
+        Dim t As New DataTable("stock")
+        t.Columns.Add("id", GetType(Integer))
+        t.Columns.Add("name", GetType(String))
+        t.Columns.Add("day", GetType(DateTime))
+        t.Columns.Add("cost", GetType(Decimal))
+        ' InsertData writes a date as the current culture does.
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+            Assert.Equal(1, sql.InsertData(t.Rows.Add(1, "茶", New DateTime(2024, 7, 1), 12.5D)))
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("zh-CN")
+            Assert.Equal(1, mdf.InsertData(t.Rows.Add(2, "米", New DateTime(2024, 7, 2, 13, 5, 0), 3.25D)))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
+        Assert.Equal(1, sql.ExecuteSQL("insert into stock values (3, N'盐', '2024-07-03 08:00:00', 1)"))
+        Dim back As DataTable = sql.GetDataSet("select * from stock order by id", "s").Tables(0)
+        Assert.Equal({GetType(Integer), GetType(String), GetType(DateTime), GetType(Decimal)}, back.Columns.Cast(Of DataColumn).Select(Function(c) c.DataType))
+        Assert.Equal({2, "米", New DateTime(2024, 7, 2, 13, 5, 0), 3.25D}, back.Rows(1).ItemArray)
+        Assert.Equal({3, "盐", New DateTime(2024, 7, 3, 8, 0, 0), 1D}, back.Rows(2).ItemArray)
+        Assert.Equal(New DateTime(2024, 7, 1), back.Rows(0)("day"))
     End Sub
 
     <Fact>
@@ -90,6 +118,28 @@ Public Class SqlServerTests
             Assert.Equal("select id, name from goods", dap.SelectCommand.CommandText)
         Next
         Assert.Equal({"1", "2", "3", "20", "21"}, CType(sql.GetKeyValues("goods", "id"), String()))
+        ' A caller's own connection, with no ConnToSQLServer.
+        Dim own As New SqlConnection("server=127.0.0.1," & server.Port & ";database=shop;uid=sa;pwd=pw")
+        Assert.Equal(5, New clsTSql().GetDs(own, New SqlDataAdapter("select id from goods", own), New DataSet).Tables(0).Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub UpdatesThroughACommandBuilderAdapter()
+        sql.ExecuteSQL("create table stock (id int primary key, name nvarchar(20), day datetime, cost decimal(10,2))")
+        sql.ExecuteSQLs(New ArrayList From {"insert into stock values (1, N'茶', '2024-07-01 00:00:00', 12.5)", "insert into stock values (2, N'米', '2024-07-02 00:00:00', 3)"})
+        Dim cnn As New SqlConnection
+        Dim dap As New SqlDataAdapter("select * from stock", cnn)
+        Dim builder As New SqlCommandBuilder(dap)
+        Dim ds As DataSet = mdf.GetDs(cnn, dap, New DataSet)
+        Dim t As DataTable = ds.Tables(0)
+        t.Rows(0).ItemArray = {1, "红茶", New DateTime(2024, 8, 1, 9, 30, 0), 13.75D}
+        t.Rows(1).Delete()
+        t.Rows.Add(3, "盐", New DateTime(2024, 9, 1), 0.5D)
+        Assert.Same(ds, mdf.UpdateDs(cnn, dap, ds))
+        Dim back As DataTable = sql.GetDataSet("select * from stock order by id", "s").Tables(0)
+        Assert.Equal(2, back.Rows.Count)
+        Assert.Equal({1, "红茶", New DateTime(2024, 8, 1, 9, 30, 0), 13.75D}, back.Rows(0).ItemArray)
+        Assert.Equal({3, "盐", New DateTime(2024, 9, 1), 0.5D}, back.Rows(1).ItemArray)
     End Sub
 
     <Fact>
@@ -105,9 +155,13 @@ Public Class SqlServerTests
         Assert.True(sql.IsExistTableColumn("orders", "qty"))
         sql.ExecuteSQL("insert into orders (CZID, qty) values ('a', '12')")
         Assert.Equal("12", sql.GetDataSet("select qty from orders", "o").Tables(0).Rows(0)(0))
+        ' Altering rebuilds the table with CreateTableByTableName's [char](24) column.
         def.strTypeName = "adinteger"
         sql.CreateTableColumnsByDefine(def)
-        Assert.Equal(12L, sql.GetDataSet("select qty from orders", "o").Tables(0).Rows(0)(0))
+        Assert.Equal(Of Object)(12, sql.GetDataSet("select qty from orders", "o").Tables(0).Rows(0)(0))
+        ' An Access decimal column becomes a SQL Server decimal.
+        sql.CreateTableColumnsByDefine(New clsTData.stTableDefine With {.strTableName = "orders", .strFieldName = "amt", .strTypeName = "addecimal", .strTypePrec = "10", .strTypeScale = "2"})
+        Assert.Equal(GetType(Decimal), sql.GetDataSet("select amt from orders", "o").Tables(0).Columns(0).DataType)
         Assert.Equal(1, sql.CreateTableByTableName("orders"))
     End Sub
 

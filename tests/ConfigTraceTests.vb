@@ -1,6 +1,10 @@
 Imports System.IO
 Imports Xunit
 
+' clsTTrace's error listener is shared and opens its file on first use; a desktop program writes it
+' from one thread, so the tests run one at a time too.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Public Class ConfigTraceTests
     <Fact>
     Public Sub JalderixConfigSetGetRemove()

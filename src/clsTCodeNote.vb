@@ -240,7 +240,7 @@ Public Class clsTCodeNote
                 strNoteAdd &= "/// 返回值说明:" & vbCrLf
                 strNoteAdd &= "/// </summary>" & vbCrLf
             Case NoteType.NoteSub
-                strNoteFunc = "public Sub "
+                strNoteFunc = "public void "
                 strNoteAdd &= "/// <summary>" & vbCrLf
                 strNoteAdd &= "/// 注释类型:子程序" & vbCrLf
                 strNoteAdd &= "/// 功能说明:" & vbCrLf

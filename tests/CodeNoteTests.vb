@@ -22,14 +22,18 @@ Public Class CodeNoteTests
         cn.AddPathNoteB(root)
         Assert.Equal(lines, File.ReadAllLines(vb, GB2312))
 
-        Dim cs As String = Put(root, "B.cs", "public class Shop" & vbCrLf & "public static int F(int a)" & vbCrLf, GB2312)
+        Dim cs As String = Put(root, "B.cs", "public class Shop" & vbCrLf & "public static int F(int a)" & vbCrLf & "public void Clear()" & vbCrLf, GB2312)
         cn.AddNoteC(cs, clsTCodeNote.NoteType.NoteClass)
         cn.AddNoteC(cs, clsTCodeNote.NoteType.NoteFunc)
+        cn.AddNoteC(cs, clsTCodeNote.NoteType.NoteSub)
         Dim csLines As String() = File.ReadAllLines(cs, GB2312)
         Assert.Equal("/// 注释类型:类", csLines(1))
         Assert.Equal("public class Shop", csLines(6))
         Assert.Equal("/// 注释类型:函数", csLines(8))
-        Assert.Equal("public static int F(int a)", csLines.Last())
+        Assert.Equal("public static int F(int a)", csLines(15))
+        Assert.Equal("/// 注释类型:子程序", csLines(17))
+        Assert.Equal("/// 参数说明:", csLines(21))
+        Assert.Equal("public void Clear()", csLines.Last())
     End Sub
 
     <Fact>

@@ -49,33 +49,36 @@ Public Class clsTBinary
         Dim i As Integer, rowCounti As Integer = dsIn.Tables(0).Rows.Count
         Dim j As Integer, collCounti As Integer = hasFields.Count
         Dim k As Integer
-        For i = 0 To rowCounti - 1
-            Dim tmpdr As DataRow = dsIn.Tables(0).Rows(i)
-            For j = 0 To collCounti - 1
-                objValue = tmpdr.Item(hasFields(j))
-                If objValue.GetType Is Type.GetType("System.String") Then
-                    Dim strx As String = CStr(objValue)
-                    Dim chrx(hasFieldsLen(j)) As Char
-                    chrx = Left(strx, hasFieldsLen(j)).PadRight(hasFieldsLen(j)).ToCharArray
-                    Dim ebyte() As Byte
-                    For k = 0 To chrx.Length - 1
-                        ebyte = BitConverter.GetBytes(chrx(k))
-                        tmpIntOut.Write(ebyte, 0, 1)
-                    Next
-                Else
-                    If objValue.GetType Is Type.GetType("System.DateTime") Then
-                        Dim tempDate As DateTime = CDate(objValue)
+        Try
+            For i = 0 To rowCounti - 1
+                Dim tmpdr As DataRow = dsIn.Tables(0).Rows(i)
+                For j = 0 To collCounti - 1
+                    objValue = tmpdr.Item(hasFields(j))
+                    If objValue.GetType Is Type.GetType("System.String") Then
+                        Dim strx As String = CStr(objValue)
+                        Dim chrx(hasFieldsLen(j)) As Char
+                        chrx = Left(strx, hasFieldsLen(j)).PadRight(hasFieldsLen(j)).ToCharArray
                         Dim ebyte() As Byte
-                        ebyte = BitConverter.GetBytes(tempDate.ToOADate)
-                        tmpIntOut.Write(ebyte, 0, ebyte.Length)
+                        For k = 0 To chrx.Length - 1
+                            ebyte = BitConverter.GetBytes(chrx(k))
+                            tmpIntOut.Write(ebyte, 0, 2)
+                        Next
                     Else
-                        Dim ebyte() As Byte = BitConverter.GetBytes(objValue)
-                        tmpIntOut.Write(ebyte, 0, CInt(hasFieldsLen(j)))
+                        If objValue.GetType Is Type.GetType("System.DateTime") Then
+                            Dim tempDate As DateTime = CDate(objValue)
+                            Dim ebyte() As Byte
+                            ebyte = BitConverter.GetBytes(tempDate.ToOADate)
+                            tmpIntOut.Write(ebyte, 0, ebyte.Length)
+                        Else
+                            Dim ebyte() As Byte = BitConverter.GetBytes(objValue)
+                            tmpIntOut.Write(ebyte, 0, CInt(hasFieldsLen(j)))
+                        End If
                     End If
-                End If
+                Next
             Next
-        Next
-        tmpIntOut.Close()
+        Finally
+            tmpIntOut.Close()
+        End Try
     End Sub
     Public Function GetBinFileToDataset(ByVal strFileName As String, ByVal dsIn As DataSet, ByVal hasFields As Hashtable, ByVal hasFieldsLen As Hashtable) As DataSet
         Dim ecod As New System.Text.UTF8Encoding()
@@ -88,44 +91,53 @@ Public Class clsTBinary
         Dim j As Integer
         tmpIntIn = New FileStream(strFileName, FileMode.Open)
         Dim collCounti As Integer = hasFields.Count, k As Integer
-        While tmpIntIn.Position < tmpIntIn.Length
-            Dim tdr As DataRow = dsIn.Tables(0).NewRow
-            For j = 0 To collCounti - 1
-                tmpCol = dsIn.Tables(0).Columns(hasFields(j))
-                If tmpCol.DataType.Name = "String" Then
-                    ReDim tempChar(hasFieldsLen(j) - 1)
-                    For k = 0 To hasFieldsLen(j) - 1
-                        Dim charByte(1) As Byte
-                        readInt = tmpIntIn.Read(charByte, 0, 1)
-                        tempChar(k) = BitConverter.ToChar(charByte, 0)
-                    Next
-                    tempVal = New String(tempChar)
-                ElseIf tmpCol.DataType.Name = "DateTime" Then
-                    readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
-                    tempVal = DateTime.FromOADate(BitConverter.ToDouble(tempByte, 0))
-                ElseIf tmpCol.DataType.Name = "Decimal" Then
-                    readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
-                    tempVal = BitConverter.ToSingle(tempByte, 0)
-                ElseIf tmpCol.DataType.Name = "Int16" Then
-                    readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
-                    tempVal = BitConverter.ToInt16(tempByte, 0)
-                ElseIf tmpCol.DataType.Name = "Int32" Then
-                    readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
-                    tempVal = BitConverter.ToInt32(tempByte, 0)
-                ElseIf tmpCol.DataType.Name = "Int64" Then
-                    readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
-                    tempVal = BitConverter.ToInt64(tempByte, 0)
-                ElseIf tmpCol.DataType.Name = "Boolean" Then
-                    readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
-                    tempVal = BitConverter.ToBoolean(tempByte, 0)
-                Else
+        Try
+            While tmpIntIn.Position < tmpIntIn.Length
+                Dim tdr As DataRow = dsIn.Tables(0).NewRow
+                For j = 0 To collCounti - 1
+                    tmpCol = dsIn.Tables(0).Columns(hasFields(j))
+                    If tmpCol.DataType.Name = "String" Then
+                        ReDim tempChar(hasFieldsLen(j) - 1)
+                        For k = 0 To hasFieldsLen(j) - 1
+                            Dim charByte(1) As Byte
+                            readInt = tmpIntIn.Read(charByte, 0, 2)
+                            tempChar(k) = BitConverter.ToChar(charByte, 0)
+                        Next
+                        tempVal = New String(tempChar)
+                    ElseIf tmpCol.DataType.Name = "DateTime" Then
+                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tempVal = DateTime.FromOADate(BitConverter.ToDouble(tempByte, 0))
+                    ElseIf tmpCol.DataType.Name = "Decimal" Then
+                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tempVal = BitConverter.ToSingle(tempByte, 0)
+                    ElseIf tmpCol.DataType.Name = "Int16" Then
+                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tempVal = BitConverter.ToInt16(tempByte, 0)
+                    ElseIf tmpCol.DataType.Name = "Int32" Then
+                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tempVal = BitConverter.ToInt32(tempByte, 0)
+                    ElseIf tmpCol.DataType.Name = "Int64" Then
+                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tempVal = BitConverter.ToInt64(tempByte, 0)
+                    ElseIf tmpCol.DataType.Name = "Boolean" Then
+                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tempVal = BitConverter.ToBoolean(tempByte, 0)
+                    ElseIf tmpCol.DataType.Name = "Double" Then
+                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tempVal = BitConverter.ToDouble(tempByte, 0)
+                    ElseIf tmpCol.DataType.Name = "Single" Then
+                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tempVal = BitConverter.ToSingle(tempByte, 0)
+                    Else
 
-                End If
-                tdr.Item(hasFields(j)) = tempVal
-            Next
-            dsIn.Tables(0).Rows.Add(tdr)
-        End While
-        tmpIntIn.Close()
+                    End If
+                    tdr.Item(hasFields(j)) = tempVal
+                Next
+                dsIn.Tables(0).Rows.Add(tdr)
+            End While
+        Finally
+            tmpIntIn.Close()
+        End Try
         Return dsIn
     End Function
 End Class

@@ -136,7 +136,7 @@ Public Class clsTChFileStr
                     If intRow < intOldLine Then
                         swWriter.WriteLine(strR)
                     ElseIf intRow = intOldLine Then
-                        swWriter.WriteLine(strR.Substring(intOldIndex)) '从line1的index1处开始截取剩余部分
+                        swWriter.WriteLine(strR.Substring(0, intOldIndex)) '截取line1的index1之前的部分
                     ElseIf intRow = intNewLine Then
                         swWriter.WriteLine(strR.Substring(intNewIndex + strNewStr.Length, strR.Length - intNewIndex - strNewStr.Length)) '从line2的index2处截取旧行的剩余字符
                     ElseIf intRow > intNewLine Then
@@ -145,6 +145,7 @@ Public Class clsTChFileStr
                         Catch ex As Exception
                             clsTTrace.TraceError(ex)
                             Console.WriteLine(ex.Message & vbCrLf)
+                            Throw
                         End Try
                     End If
                 End If
@@ -160,6 +161,8 @@ Public Class clsTChFileStr
             File.Delete(strFile & ".tmp")
             Console.WriteLine("已修改:" & strFile & vbCrLf)
 
+        Else
+            srReader.Close()
         End If
 
 
@@ -180,6 +183,7 @@ Public Class clsTChFileStr
         Dim sw As StreamReader = New StreamReader(strFile)
         '获取之前写入的所有内容
         Dim strNow As String = sw.ReadToEnd
+        sw.Close()
 
         Dim intStart As Integer
         Dim intEnd As Integer
@@ -187,16 +191,15 @@ Public Class clsTChFileStr
         intEnd = strNow.IndexOf(strEndStr)
 
         ' Both positions are first occurrences in the whole text, so an strEndStr that also
-        ' appears before strStartStr leaves the file unchanged.
-        If intEnd > intStart Then
+        ' appears before strStartStr, or a missing strStartStr, leaves the file unchanged.
+        If intStart >= 0 And intEnd > intStart Then
             '替换目标字符串
-            strNow = strNow.Replace(strNow.Substring(intStart, intEnd - intStart + strEndStr.Length), strNewStr)
+            strNow = strNow.Remove(intStart, intEnd - intStart + strEndStr.Length).Insert(intStart, strNewStr)
 
             '重新写入修改后的字符串
             Dim sww As StreamWriter = File.CreateText(strFile & ".tmp")
             sww.Write(strNow)
             sww.Close()
-            sw.Close()
             Try
                 File.Delete(strFile)
                 File.Copy(strFile & ".tmp", strFile)
@@ -224,6 +227,7 @@ Public Class clsTChFileStr
         Dim sr As StreamReader = New StreamReader(strFile)
         '获取之前写入的所有内容
         Dim strNow As String = sr.ReadToEnd
+        sr.Close()
         Dim intIndex As Integer
 
         intIndex = strNow.IndexOf(strOldStr)
@@ -238,7 +242,6 @@ Public Class clsTChFileStr
             ' File.CreateText writes UTF-8, whatever encoding the file was read in.
             sw.Write(strNow)
             sw.Close()
-            sr.Close()
             Try
                 ' The original is gone before the copy. The catch reports a failure of any of the
                 ' three steps.
@@ -610,19 +613,19 @@ Public Class clsTChFileStr
                 lineN = sr.ReadLine
                 ' The untrimmed comparison with strEnd stops only at an end tag in column 0, which
                 ' is how InsertFileCodeNote writes its headers.
-                While Not IsNothing(lineN) And lineN <> strEnd And lineN.Trim.StartsWith("'''")
+                While Not IsNothing(lineN) AndAlso lineN <> strEnd AndAlso lineN.Trim.StartsWith("'''")
                     lineP = lineP & vbCrLf & lineN.Trim
                     lineN = sr.ReadLine
                 End While
 
                 ' The line right after the end tag must be the declaration. A blank line or
                 ' attribute in between means the block is not recorded.
-                lineN = sr.ReadLine
+                lineN = sr.ReadLine & ""
 
                 If lineN.Trim.ToUpper.StartsWith("PUBLIC") Then
                     lineP = lineP & vbCrLf & lineN.Trim
                     While lineN.EndsWith("_")
-                        lineN = sr.ReadLine
+                        lineN = sr.ReadLine & ""
                         lineP = lineP & vbCrLf & lineN.Trim
                     End While
                     retHT.Add(intIndex, lineP)
@@ -630,6 +633,7 @@ Public Class clsTChFileStr
                 End If
             End If
         End While
+        sr.Close()
 
         Return retHT
     End Function

@@ -22,11 +22,12 @@ Public Class FileToolsTests
         Dim root As String = NewDir()
         Dim f As String = Put(root, "Cut.txt", "a" & vbLf & "x BEGIN y" & vbLf & "mid" & vbLf & "p END q" & vbLf & "z" & vbLf)
         ch.ChangeFileContent(f, "BEGIN", "END")
-        Assert.Equal({"a", "BEGIN y", " q", "z"}, File.ReadAllLines(f))
-        ' Both markers on one line: nothing is written.
+        Assert.Equal({"a", "x ", " q", "z"}, File.ReadAllLines(f))
+        ' Both markers on one line: nothing is written, and the file is let go.
         Put(root, "Cut.txt", "BEGIN END" & vbLf)
         ch.ChangeFileContent(f, "BEGIN", "END")
         Assert.Equal("BEGIN END" & vbLf, File.ReadAllText(f))
+        File.AppendAllText(f, "")
 
         Put(root, "Span.txt", "aXbcYd")
         ch.ChangeFileContentByBetweenStrs(Path.Combine(root, "Span.txt"), "X", "Y", "N")
@@ -35,10 +36,16 @@ Public Class FileToolsTests
         Put(root, "Span.txt", "aYbXc")
         ch.ChangeFileContentByBetweenStrs(Path.Combine(root, "Span.txt"), "X", "Y", "N")
         Assert.Equal("aYbXc", File.ReadAllText(Path.Combine(root, "Span.txt")))
+        ' So does a missing start marker.
+        Put(root, "Span.txt", "aYb")
+        ch.ChangeFileContentByBetweenStrs(Path.Combine(root, "Span.txt"), "X", "Y", "N")
+        Assert.Equal("aYb", File.ReadAllText(Path.Combine(root, "Span.txt")))
 
         Put(root, "Rep.txt", "foo and foo")
         ch.ReplaceFileContent(Path.Combine(root, "Rep.txt"), "foo", "bar")
         Assert.Equal("bar and bar", File.ReadAllText(Path.Combine(root, "Rep.txt")))
+        ch.ReplaceFileContent(Path.Combine(root, "Rep.txt"), "foo", "bar")
+        File.AppendAllText(Path.Combine(root, "Rep.txt"), "")
     End Sub
 
     <Fact>
@@ -100,10 +107,13 @@ Public Class FileToolsTests
             "''' <summary>" & vbCrLf & "''' 功能" & vbCrLf & "''' </summary>" & vbCrLf & "Public Function F(ByVal a As Integer, _" & vbCrLf & "  ByVal b As Integer) As Integer" & vbCrLf &
             "''' <summary>" & vbCrLf & "''' 私有" & vbCrLf & "''' </summary>" & vbCrLf & "Private Sub G()" & vbCrLf, GB2312)
         Dim notes As Hashtable = ch.GetFileCodeNote(f)
+        File.AppendAllText(f, "")
         Assert.Equal(1, notes.Count)
         Assert.Equal("''' 功能" & vbCrLf & "Public Function F(ByVal a As Integer, _" & vbCrLf & "ByVal b As Integer) As Integer", notes(0))
         Dim all As Hashtable = ch.GetPathCodeNote(root)
         Assert.Equal(1, all.Count)
         Assert.Equal(notes(0), CType(all(0), Hashtable)(0))
+        ' A file that ends right after a summary block has no declaration to record.
+        Assert.Equal(0, ch.GetFileCodeNote(Put(root, "End.vb", "''' <summary>" & vbCrLf & "''' x" & vbCrLf & "''' </summary>", GB2312)).Count)
     End Sub
 End Class

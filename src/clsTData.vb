@@ -219,15 +219,16 @@ Public Class clsTData
         If IsDBNull(strCharLen) = True Then strCharLen = "0"
         If IsDBNull(strWcharLen) = True Then strWcharLen = "0"
 
-        ' Plain and long character types take strCharLen, the three wide-character types take
-        ' strWcharLen, and every other listed type takes strPrec. strScale is never returned. For
+        ' Plain and long character types and the two binary types take strCharLen, the three
+        ' wide-character types take strWcharLen, and every other listed type takes strPrec.
+        ' strScale is never returned. For
         ' example, "advarchar" with strCharLen 50 and strPrec DBNull gives "50", and "adnumeric"
         ' with strPrec 18 gives "18". A type name not listed returns "".
         Select Case strAdoType
             Case "adbigint"
                 strTypeAdo = strPrec
             Case "adbinary"
-                strTypeAdo = strPrec
+                strTypeAdo = strCharLen
             Case "adboolean"
                 strTypeAdo = strPrec
             Case "adchar"
@@ -263,7 +264,7 @@ Public Class clsTData
             Case "adunsignedtinyint"
                 strTypeAdo = strPrec
             Case "advarbinary"
-                strTypeAdo = strPrec
+                strTypeAdo = strCharLen
             Case "advarchar"
                 strTypeAdo = strCharLen
             Case "advariant"
@@ -427,20 +428,19 @@ Public Class clsTData
                 strTypeAdo = "addbtimestamp"
             Case "decimal"
                 strTypeAdo = "adnumeric"
-            ' Some keys end in a literal " *" and match only when the input carries that suffix.
-            ' Plain "int" returns "", even though GetDataTypeAdo2Oracle produces "int" for
-            ' adinteger.
+            ' "decimal *" matches only an input that carries that suffix; plain "decimal" is
+            ' taken by the case above.
             Case "decimal *"
                 strTypeAdo = "addecimal"
             Case "float"
                 strTypeAdo = "addouble"
-            Case "int *"
+            Case "int"
                 strTypeAdo = "adinteger"
             Case "integer"
                 strTypeAdo = "adnumeric"
-            Case "long *"
+            Case "long"
                 strTypeAdo = "adlongvarchar"
-            Case "long raw *"
+            Case "long raw"
                 strTypeAdo = "adlongvarbinary"
             Case "nclob"
                 strTypeAdo = "adlongvarwchar"
@@ -448,7 +448,7 @@ Public Class clsTData
                 strTypeAdo = "adnumeric"
             Case "nvarchar2"
                 strTypeAdo = "advarwchar"
-            Case "raw *"
+            Case "raw"
                 strTypeAdo = "adbinary"
             Case "smallint"
                 strTypeAdo = "adnumeric"
@@ -602,7 +602,7 @@ Public Class clsTData
             Case "addouble"
                 strTypeAccess = "double"
             Case "adguid"
-                strTypeAccess = "replicationid "
+                strTypeAccess = "replicationid"
             Case "adidispatch"
                 strTypeAccess = "oleobject"
             Case "adinteger"

@@ -31,8 +31,8 @@ Public Class DataTypeTests
         Assert.Equal("decimal", d.GetDataTypeAdo2MsSql("adnumeric"))
         Assert.Equal("decimal", d.GetDataTypeAdo2MsSql("addecimal"))
         Assert.Equal("varchar", d.GetDataTypeAdo2MsSql("unknown"))
-        Assert.Equal("adinteger", d.GetDataTypeOracle2Ado("int *"))
-        Assert.Equal("", d.GetDataTypeOracle2Ado("int"))
+        Assert.Equal("adinteger", d.GetDataTypeOracle2Ado("int"))
+        Assert.Equal("adlongvarbinary", d.GetDataTypeOracle2Ado("long raw"))
         Assert.Equal("nvarchar2", d.GetDataTypeAdo2Oracle("advarwchar"))
         Assert.Equal("none", d.GetDataTypeAdo2Oracle("adbigint"))
         Assert.Equal("varchar", d.GetDataTypeAdo2Oracle(""))
@@ -48,6 +48,7 @@ Public Class DataTypeTests
         Assert.Equal("20", d.GetDataTypeAdoDataLen("advarwchar", 20, 40, DBNull.Value, DBNull.Value))
         Assert.Equal("18", d.GetDataTypeAdoDataLen("adnumeric", DBNull.Value, DBNull.Value, 18, 2))
         Assert.Equal("0", d.GetDataTypeAdoDataLen("adwchar", DBNull.Value, 10, 5, 0))
+        Assert.Equal("16", d.GetDataTypeAdoDataLen("advarbinary", 16, 16, DBNull.Value, DBNull.Value))
         Assert.Equal("", d.GetDataTypeAdoDataLen("adnothing", 1, 2, 3, 4))
     End Sub
 

@@ -207,8 +207,6 @@ Public Class clsTMdb
             '   and populate our dataset for us
             dapIn.Fill(dsIn)
 
-            ' rm the where condition because the dapIn will accross call
-            dapIn.SelectCommand.CommandText = strSql
             dsOut = dsIn
 
         Catch ex As Exception
@@ -216,6 +214,9 @@ Public Class clsTMdb
             dsOut = Nothing
 
         Finally
+
+            ' rm the where condition because the dapIn will accross call
+            dapIn.SelectCommand.CommandText = strSql
 
             If cnnIn.State <> ConnectionState.Closed Then
                 ' is a no-obligation API so no error will be thrown even if it is not open.       
@@ -250,7 +251,7 @@ Public Class clsTMdb
 
         'append if length>0
         If TopN > 0 Then
-            strSql = strSql.ToUpper.Replace("SELECT", "SELECT TOP " + TopN.ToString)
+            strSql = Replace(strSql, "SELECT", "SELECT TOP " + TopN.ToString, 1, 1, CompareMethod.Text)
         Else
             'show ALL data
         End If
@@ -271,8 +272,6 @@ Public Class clsTMdb
             '   and populate our dataset for us
             dapIn.Fill(dsIn)
 
-            ' rm the where condition because the dapIn will accross call
-            dapIn.SelectCommand.CommandText = strSelect
             dsOut = dsIn
 
         Catch ex As Exception
@@ -280,6 +279,9 @@ Public Class clsTMdb
             dsOut = Nothing
 
         Finally
+
+            ' rm the where condition because the dapIn will accross call
+            dapIn.SelectCommand.CommandText = strSelect
 
             If cnnIn.State <> ConnectionState.Closed Then
                 ' is a no-obligation API so no error will be thrown even if it is not open.       
@@ -303,8 +305,8 @@ Public Class clsTMdb
         If dsIn Is Nothing Then Return Nothing
 
         Try
-            If cnnData.State = ConnectionState.Closed Then
-                cnnData.Open()
+            If cnnIn.State = ConnectionState.Closed Then
+                cnnIn.Open()
             End If
 
             'exec this command
@@ -312,6 +314,7 @@ Public Class clsTMdb
 
         Catch ex As Exception
             clsTTrace.TraceError(ex)
+            Return Nothing
 
         Finally
 
@@ -359,8 +362,8 @@ Public Class clsTMdb
         Dim strDataType As String = dtIn.DataType.Name
 
         Select Case strDataType
-            Case "String"
-                Return "'" & Replace(CStr(value & ""), "'", "''") & "'"
+            Case "String", "Char", "Guid"
+                Return "'" & Replace(Convert.ToString(value), "'", "''") & "'"
             Case "Boolean"
                 If value Is DBNull.Value Then
                     Return "0"
@@ -373,13 +376,13 @@ Public Class clsTMdb
                 If value Is DBNull.Value Then
                     Return "'" & "1900-01-01" & "'"
                 Else
-                    Return "'" & value & "'"
+                    Return "'" & CDate(value).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
                 End If
             Case Else
                 If value Is DBNull.Value Then
                     Return 0
                 Else
-                    Return value
+                    Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
                 End If
         End Select
 
@@ -514,6 +517,7 @@ Public Class clsTMdb
 
             clsTTrace.TraceError(ex)
             dsSelect = Nothing
+            arrPk = Nothing
 
         Finally
 
@@ -632,6 +636,8 @@ Public Class clsTMdb
 
         Catch ex As Exception
             clsTTrace.TraceError(ex)
+        Finally
+            cnnData.Close()
         End Try
 
         Return False
@@ -812,7 +818,8 @@ Public Class clsTMdb
 
         'be applied to between
         If GetSqlBySql2Access.Contains("between") Then
-            GetSqlBySql2Access = GetSqlBySql2Access.Replace("'", "#")
+            GetSqlBySql2Access = System.Text.RegularExpressions.Regex.Replace(GetSqlBySql2Access, _
+                "(between\s+)'([^']*)'(\s+and\s+)'([^']*)'", "$1#$2#$3#$4#")
         End If
         GetSqlBySql2Access = GetSqlBySql2Access.Replace("getdate()", "date()")
 

@@ -74,7 +74,7 @@ Public Class clsTMdf
         If cnnData.ConnectionString = "" Then Return Nothing
 
         If (TopN > 0) Then
-            strSQL = strSQL.ToUpper.Replace("SELECT", "SELECT TOP " + TopN.ToString)
+            strSQL = Replace(strSQL, "SELECT", "SELECT TOP " + TopN.ToString, 1, 1, CompareMethod.Text)
         End If
         dapData.SelectCommand.CommandText = strSQL
         dsIn.Clear()
@@ -159,12 +159,12 @@ Public Class clsTMdf
         Try
             cnnIn.Open()
             dapIn.Fill(dsIn)
-            dapIn.SelectCommand.CommandText = SelectbkCommandText
             Return dsIn
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return Nothing
         Finally
+            dapIn.SelectCommand.CommandText = SelectbkCommandText
             cnnIn.Close()
         End Try
     End Function
@@ -177,7 +177,7 @@ Public Class clsTMdf
         SelectbkCommandText = dapIn.SelectCommand.CommandText
         Dim strSelect As String = dapIn.SelectCommand.CommandText
         If (TopN > 0) Then
-            SelectbkCommandText = SelectbkCommandText.ToUpper.Replace("SELECT", "SELECT TOP " + TopN.ToString)
+            SelectbkCommandText = Replace(SelectbkCommandText, "SELECT", "SELECT TOP " + TopN.ToString, 1, 1, CompareMethod.Text)
         End If
         If strWhere <> "" Then
             SelectbkCommandText = SelectbkCommandText + " where " + strWhere
@@ -188,12 +188,12 @@ Public Class clsTMdf
             cnnIn.Open()
 
             dapIn.Fill(dsIn)
-            dapIn.SelectCommand.CommandText = strSelect
             Return dsIn
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return Nothing
         Finally
+            dapIn.SelectCommand.CommandText = strSelect
             cnnIn.Close()
         End Try
     End Function
@@ -276,8 +276,8 @@ Public Class clsTMdf
 
     Public Function GetSqlValueFromDataType(ByVal dtIn As DataColumn, ByVal value As Object) As Object
         Select Case dtIn.DataType.Name
-            Case "String"
-                Return "'" & CStr(value & "").Replace("'", "''") & "'"
+            Case "String", "Char", "Guid"
+                Return "'" & Convert.ToString(value).Replace("'", "''") & "'"
             Case "Boolean"
                 If value Is DBNull.Value Then
                     Return "0"
@@ -290,13 +290,13 @@ Public Class clsTMdf
                 If value Is DBNull.Value Then
                     Return "'1900-01-01'"
                 Else
-                    Return "'" & value & "'"
+                    Return "'" & CDate(value).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
                 End If
             Case Else
                 If value Is DBNull.Value Then
                     Return 0
                 Else
-                    Return value
+                    Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
                 End If
         End Select
     End Function
@@ -358,6 +358,7 @@ Public Class clsTMdf
         Catch we As Exception
             clsTTrace.TraceError(we)
             dsIn = Nothing
+            strKeys = Nothing
         Finally
             cnnData.Close()
         End Try

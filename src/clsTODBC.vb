@@ -102,12 +102,12 @@ Public Class clsTOdbc
         Try
             cnnIn.Open()
             dapIn.Fill(dsIn)
-            dapIn.SelectCommand.CommandText = SelectbkCommandText
             Return dsIn
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return Nothing
         Finally
+            dapIn.SelectCommand.CommandText = SelectbkCommandText
             cnnIn.Close()
         End Try
     End Function

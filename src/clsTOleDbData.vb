@@ -298,12 +298,12 @@ Public Class clsTOleDbData
         Try
             cnnIn.Open()
             dapIn.Fill(dsIn)
-            dapIn.SelectCommand.CommandText = strSelectCommand
             Return dsIn
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             Return Nothing
         Finally
+            dapIn.SelectCommand.CommandText = strSelectCommand
             cnnIn.Close()
         End Try
     End Function
@@ -339,7 +339,6 @@ Public Class clsTOleDbData
         Try
             cnnIn.Open()
             dapIn.Fill(dsIn)
-            dapIn.SelectCommand.CommandText = strSelectCommand
             Dim ms As New System.IO.MemoryStream
             Dim bf As New BinaryFormatter
             bf.Serialize(ms, dsIn)
@@ -350,6 +349,7 @@ Public Class clsTOleDbData
             clsTTrace.TraceError(ex)
             Return Nothing
         Finally
+            dapIn.SelectCommand.CommandText = strSelectCommand
             cnnIn.Close()
         End Try
     End Function

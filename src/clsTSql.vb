@@ -89,7 +89,7 @@ Partial Public Class clsTSql
             Return Nothing
         End If
         If TopN > 0 Then
-            strSQL = strSQL.ToUpper.Replace("SELECT", "SELECT TOP " & TopN.ToString())
+            strSQL = Replace(strSQL, "SELECT", "SELECT TOP " & TopN.ToString(), 1, 1, CompareMethod.Text)
         End If
         '设定新的SQL指令
         dapData.SelectCommand.CommandText = strSQL
@@ -223,12 +223,12 @@ Partial Public Class clsTSql
                 cnnIn.Open()
             End If
             dapIn.Fill(dsIn)
-            dapIn.SelectCommand.CommandText = strSelect
             rlt = dsIn
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             rlt = Nothing
         Finally
+            dapIn.SelectCommand.CommandText = strSelect
             cnnIn.Close()
         End Try
         Return rlt
@@ -244,7 +244,7 @@ Partial Public Class clsTSql
         strSelect = dapIn.SelectCommand.CommandText
         strSQL = strSelect
         If TopN > 0 Then
-            strSQL = strSQL.ToUpper.Replace("SELECT", "SELECT TOP " & TopN.ToString())
+            strSQL = Replace(strSQL, "SELECT", "SELECT TOP " & TopN.ToString(), 1, 1, CompareMethod.Text)
         End If
         If strWhere <> "" Then
             strSQL = strSQL & " where " & strWhere
@@ -256,12 +256,12 @@ Partial Public Class clsTSql
                 cnnIn.Open()
             End If
             dapIn.Fill(dsIn)
-            dapIn.SelectCommand.CommandText = strSelect
             rlt = dsIn
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             rlt = Nothing
         Finally
+            dapIn.SelectCommand.CommandText = strSelect
             cnnIn.Close()
         End Try
         Return rlt
@@ -275,9 +275,9 @@ Partial Public Class clsTSql
         cnnIn.ConnectionString = cnnData.ConnectionString
         If Not IsNothing(dsIn) Then
             Try
-                If cnnData.State = ConnectionState.Closed Then
+                If cnnIn.State = ConnectionState.Closed Then
                     '打开数据库
-                    cnnData.Open()
+                    cnnIn.Open()
                 End If
                 dapIn.Update(dsIn)
                 Return dsIn
@@ -348,7 +348,7 @@ Partial Public Class clsTSql
 
         Select Case strTypeName
             ' CHAR, VARCHAR2, and CLOB. String 
-            Case "String"
+            Case "String", "Char", "Guid"
                 Return "'" & Replace(Convert.ToString(value), "'", "''") & "'"
             Case "Boolean"
                 If (value Is DBNull.Value) Then
@@ -362,11 +362,11 @@ Partial Public Class clsTSql
                 If (value Is DBNull.Value) Then
                     Return "'1900-01-01'"
                 Else
-                    Return "'" & value & "'"
+                    Return "'" & CDate(value).ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "'"
                 End If
             Case Else
                 If (value Is DBNull.Value) Then Return 0
-                Return value
+                Return Convert.ToString(value, Globalization.CultureInfo.InvariantCulture)
         End Select
     End Function
 
@@ -435,6 +435,7 @@ Partial Public Class clsTSql
         Catch ex As Exception '如SQL空白将引起错误
             clsTTrace.TraceError(ex)
             rltData = Nothing
+            rlt = Nothing
         Finally
             cnnData.Close()
         End Try

@@ -75,6 +75,21 @@ Public Class DataTypeTests
         Next
         Assert.Equal("'x'", sql.GetSqlValueFromDataType(t.Columns("name"), "x"))
         Assert.Equal("''", mdf.GetSqlValueFromDataType(t.Columns("name"), DBNull.Value))
+        ' Dates and numbers are written the same way under any culture; GUIDs and characters are quoted.
+        Dim v As New DataTable("v")
+        For Each c As Type In {GetType(DateTime), GetType(Decimal), GetType(Guid), GetType(Char)}
+            v.Columns.Add(c.Name, c)
+        Next
+        Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+            Dim rv As DataRow = v.Rows.Add(New DateTime(2024, 7, 1, 13, 5, 0), 2.5D, Guid.Empty, "A"c)
+            For Each strSql As String In {mdb.GetDataRowToInsertSql(rv), mdf.GetDataRowToInsertSql(rv), sql.GetDataRowToInsertSql(rv)}
+                Assert.Equal("insert into v (DateTime,Decimal,Guid,Char)  values  ('2024-07-01 13:05:00',2.5,'" & Guid.Empty.ToString() & "','A') ", strSql)
+            Next
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
@@ -85,5 +100,7 @@ Public Class DataTypeTests
         Assert.Equal("select * from t where d between #2024-01-01# and #2024-02-01# and x<date()",
                      mdb.GetSqlBySql2Access("SELECT * FROM dbo.T WHERE d BETWEEN '2024-01-01' AND '2024-02-01' AND x<getdate()"))
         Assert.Equal("delete from t where d=#1900-01-01# and n='a'", mdb.GetSqlBySql2Access("TRUNCATE TABLE t where d='1900-01-01' and n='a'"))
+        ' Only the dates of a between become date literals.
+        Assert.Equal("select * from t where n='a' and d between #2024-01-01# and #2024-02-01#", mdb.GetSqlBySql2Access("select * from t where n='a' and d between '2024-01-01' and '2024-02-01'"))
     End Sub
 End Class

@@ -21,6 +21,7 @@ Public Class OdbcTests
         Dim builder As New OdbcCommandBuilder(dap)
         Dim ds As DataSet = odbc.GetDs(cnn, dap, New DataSet, "id = 1")
         Assert.Equal(1, ds.Tables(0).Rows.Count)
+        Assert.Null(odbc.GetDs(cnn, dap, New DataSet, "nosuch = 1"))
         Assert.Equal("select id, name from goods", dap.SelectCommand.CommandText)
         ds.Tables(0).Rows(0)("name") = "milk"
         ds.Tables(0).Rows.Add(2, "rice")

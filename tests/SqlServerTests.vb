@@ -29,8 +29,9 @@ Public Class SqlServerTests
             Assert.Equal(DBNull.Value, t.Rows(2)("price"))
             Dim top As DataTable = db.GetTopNDataSet("select name from goods order by id", "g", 2).Tables(0)
             Assert.Equal({"tea", "rice"}, top.Rows.Cast(Of DataRow).Select(Function(r) r(0)))
-            ' TopN upper-cases the whole statement; text compares without regard to case.
-            Assert.Equal("rice", db.GetTopNDataSet("select name from goods where name = 'rice'", "g", 1).Tables(0).Rows(0)(0))
+            ' TOP goes into the outer select alone, and the statement keeps its case.
+            Dim one As DataTable = db.GetTopNDataSet("select name as Item from goods where id in (select id from goods where name = 'rice')", "g", 1).Tables(0)
+            Assert.Equal({"Item", "rice"}, {one.Columns(0).ColumnName, one.Rows(0)(0)})
             Assert.Null(db.GetDataSet("select * from nowhere", "x"))
         Next
     End Sub
@@ -54,12 +55,12 @@ Public Class SqlServerTests
         t.Columns.Add("name", GetType(String))
         t.Columns.Add("day", GetType(DateTime))
         t.Columns.Add("cost", GetType(Decimal))
-        ' InsertData writes a date as the current culture does.
+        ' InsertData writes dates and numbers the same way under any culture.
         Dim culture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
         Try
-            Threading.Thread.CurrentThread.CurrentCulture = Globalization.CultureInfo.InvariantCulture
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-GB")
             Assert.Equal(1, sql.InsertData(t.Rows.Add(1, "茶", New DateTime(2024, 7, 1), 12.5D)))
-            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("zh-CN")
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
             Assert.Equal(1, mdf.InsertData(t.Rows.Add(2, "米", New DateTime(2024, 7, 2, 13, 5, 0), 3.25D)))
         Finally
             Threading.Thread.CurrentThread.CurrentCulture = culture
@@ -109,6 +110,9 @@ Public Class SqlServerTests
             dap.UpdateCommand.Parameters.Add("@id", SqlDbType.Int, 0, "id")
             Dim ds As DataSet = db.GetDs(cnn, dap, New DataSet, "id < 3")
             Assert.Equal(2, ds.Tables(0).Rows.Count)
+            ' A failing fill leaves the adapter's select text as it was.
+            Assert.Null(db.GetDs(cnn, dap, New DataSet, "nosuch = 1"))
+            Assert.Null(db.GetTopNDs(cnn, dap, New DataSet, 1, "nosuch = 1"))
             Assert.Equal("select id, name from goods", dap.SelectCommand.CommandText)
             ds.Tables(0).Select("id = 2")(0)("name") = "米"
             ds.Tables(0).Rows.Add(If(db Is sql, 20, 21), Nothing)

@@ -128,7 +128,7 @@ Public Class clsTUrlData
         lastpo = strTablValue.IndexOf(table1)
 
         therow = strTablValue.Length
-        Do While Firstpo > 0 And lastpo < therow
+        Do While Firstpo > 0 And lastpo > Firstpo And lastpo < therow
             alTableRow.Add(strTablValue.Substring(Firstpo, lastpo - Firstpo + table1.Length))
             Firstpo = strTablValue.IndexOf("<tr", lastpo + table1.Length)
             lastpo = strTablValue.IndexOf("</tr>", lastpo + table1.Length)
@@ -143,7 +143,7 @@ Public Class clsTUrlData
 
 
         therow = strTablValue.Length
-        Do While Firstpo > 0 And lastpo < therow
+        Do While Firstpo > 0 And lastpo > Firstpo And lastpo < therow
             alTableRow.Add(strTablValue.Substring(Firstpo, lastpo - Firstpo + table1.Length))
             Firstpo = strTablValue.IndexOf(table, lastpo + table1.Length)
             lastpo = strTablValue.IndexOf(table1, lastpo + table1.Length)
@@ -162,7 +162,7 @@ Public Class clsTUrlData
         Dim strcol, strcol1 As String
 
         therowcol = strTablValueRow.Length
-        Do While Firstpo > 0 And lastpo < therowcol
+        Do While Firstpo > 0 And lastpo > Firstpo And lastpo < therowcol
             strcol = strTablValueRow.Substring(Firstpo, lastpo - Firstpo + table1.Length)
 
             ' For example, "<td class=x>5</td>" becomes " class=x>5", and cutting after the first
@@ -182,7 +182,7 @@ Public Class clsTUrlData
         Firstpo = strTablValueRow.IndexOf(table)
         lastpo = strTablValueRow.IndexOf(table1)
         therowcol = strTablValueRow.Length
-        Do While Firstpo > 0 And lastpo < therowcol
+        Do While Firstpo > 0 And lastpo > Firstpo And lastpo < therowcol
             strcol = strTablValueRow.Substring(Firstpo, lastpo - Firstpo + table1.Length)
 
             strcol1 = strcol.Replace(table, "").Replace(table1, "")
@@ -244,7 +244,8 @@ Public Class clsTUrlData
         Dim strTemp, strTemp1, strTemp2 As String
         strTemp = GetStrFromUrl(strUrl)
 
-        ' Throws ArgumentOutOfRangeException when strStart does not occur in the page.
+        ' A page without strStart has no block to read.
+        If strTemp.IndexOf(strStart) < 0 Then Return ""
         strTemp1 = strTemp.Substring(strTemp.IndexOf(strStart))
 
         ' The first div from strStart on is read. The lazy match ends at the first "</div>", so a

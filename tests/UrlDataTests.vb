@@ -49,5 +49,9 @@ Public Class UrlDataTests
         ' No table after the start text: the set comes back cleared.
         Dim empty As DataSet = New clsTUrlData().GetUrlDataSet(ServeOnce("<div><table><tr><td>x</td></tr></table></div> price <div>none</div>"), "price", TwoColumns())
         Assert.Equal(0, empty.Tables(0).Rows.Count)
+
+        ' A last row without its closing tag ends the rows.
+        Dim open As DataSet = New clsTUrlData().GetUrlDataSet(ServeOnce("price <div><table><tr><td>Item</td><td>Cost</td></tr><tr><td>pear</td><td>4</td></tr><tr><td>fig</td><td>5</td></table></div>"), "price", TwoColumns())
+        Assert.Equal({"pear", "4"}, open.Tables(0).Rows(0).ItemArray)
     End Sub
 End Class

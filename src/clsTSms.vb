@@ -6,12 +6,12 @@ Public Class clsTSms
 
         IsValidMobile = False
 
-        If strMobile.Length = 13 And IsNumeric(strMobile) Then
+        If strMobile.Length = 11 And IsNumeric(strMobile) Then
             Return True
         End If
 
         If strMobile.StartsWith("+86") Or strMobile.StartsWith("86") Then
-            Return True
+            Return IsValidMobile(strMobile.Substring(strMobile.IndexOf("86") + 2))
         End If
 
     End Function

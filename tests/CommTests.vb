@@ -113,7 +113,8 @@ Public Class CommTests
     Public Sub MobileNumberCheck()
         Assert.True(clsTSms.IsValidMobile("8613812345678"))
         Assert.True(clsTSms.IsValidMobile("+8613812345678"))
-        Assert.False(clsTSms.IsValidMobile("13812345678"))
+        Assert.True(clsTSms.IsValidMobile("13812345678"))
+        Assert.False(clsTSms.IsValidMobile("+86123"))
         Assert.False(clsTSms.IsValidMobile("abcdefghijklm"))
     End Sub
 End Class

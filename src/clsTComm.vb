@@ -102,8 +102,9 @@ Public Class clsTComm
     Public Function ReadCount(ByVal sMapPath As String, ByVal sFileName As String) As Integer
         Dim iCount As Integer = 0
         Dim filePath As String = sMapPath & sFileName
+        Dim sr As IO.StreamReader = Nothing
         Try
-            Dim sr As New IO.StreamReader(filePath)
+            sr = New IO.StreamReader(filePath)
             If sr.Peek <> -1 Then
                 Dim strLine As String = sr.ReadLine()
                 iCount = Int32.Parse(strLine)
@@ -114,6 +115,7 @@ Public Class clsTComm
             clsTTrace.TraceError(ex)
             Return 0
         Finally
+            If sr IsNot Nothing Then sr.Close()
         End Try
     End Function
 

@@ -17,8 +17,11 @@ Public Class clsTXml
         Dim fs As New System.IO.FileStream(filename, System.IO.FileMode.Create)
         ' The file is written as UTF-16. Closing the writer also closes the file stream.
         Dim writer As New System.Xml.XmlTextWriter(fs, System.Text.Encoding.Unicode)
-        ds.WriteXml(writer)
-        writer.Close()
+        Try
+            ds.WriteXml(writer)
+        Finally
+            writer.Close()
+        End Try
         ds = Nothing
     End Sub
 
@@ -78,8 +81,7 @@ Public Class clsTXml
             End If
         Catch ex As Exception
             clsTTrace.TraceError(ex)
-            ' A load or XPath error returns "" rather than aDefaultValue.
-            Return ""
+            Return aDefaultValue
         End Try
 
     End Function

@@ -39,7 +39,7 @@ Public Class XmlTests
         Dim f As String = Put(strDir, "cfg.xml", "<cfg><Db><Server>127.0.0.1</Server></Db><Item>1</Item><Item><Sub>2</Sub></Item></cfg>")
         Assert.Equal("127.0.0.1", xml.ReadNode(f, "Db", "Server"))
         Assert.Equal("def", xml.ReadNode(f, "Db", "User", "def"))
-        Assert.Equal("", xml.ReadNode(Put(strDir, "bad.xml", "<cfg>"), "Db", "Server", "def"))
+        Assert.Equal("def", xml.ReadNode(Put(strDir, "bad.xml", "<cfg>"), "Db", "Server", "def"))
         Assert.Equal(2, xml.GetNodeList(f, "cfg", "Item").Count)
         Dim doc As New Xml.XmlDocument
         Assert.Equal("2", xml.GetNodeList(f, doc, "cfg", "Item", "Sub")(0).InnerText)

@@ -20,8 +20,10 @@ Public Class clsTShortcut
             Dim link As Object = .SpecialFolders("Desktop") + "\" + strDeskApp + "\" + strExeDesc + ".lnk"
             Dim wsh As Object = .CreateShortcut(link)
 
+            System.IO.Directory.CreateDirectory(.SpecialFolders("Desktop") + "\" + strDeskApp)
             wsh.TargetPath = strTargetPath
             wsh.Save()
+            Return 1
 
         End With
 

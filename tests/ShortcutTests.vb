@@ -5,7 +5,6 @@ Public Class ShortcutTests
     <Fact>
     Public Sub CreatesDesktopShortcutThroughWScriptShell()
         Dim desk As String = NewDir()
-        Directory.CreateDirectory(Path.Combine(desk, "微利系列软件"))
         Environment.SetEnvironmentVariable("WSCRIPT_DESKTOP", desk)
         Try
             Call New clsTShortcut().CreateWrichAppShortcut("a.exe", "desc")

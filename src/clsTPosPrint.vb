@@ -87,6 +87,7 @@ Public Class clsTPosPrint
 
             strPrint = strContent
             Me.pd.DocumentName = "POS打印"
+            RemoveHandler Me.pd.PrintPage, AddressOf pd_PrintPage
             AddHandler Me.pd.PrintPage, AddressOf pd_PrintPage
             Me.pd.Print()
 
@@ -107,12 +108,14 @@ Public Class clsTPosPrint
 
             strPrint = strContent.ToString
             Me.pd.DocumentName = "POS打印"
+            RemoveHandler Me.pd.PrintPage, AddressOf pd_PrintPage
             AddHandler Me.pd.PrintPage, AddressOf pd_PrintPage
 
             Me.pd.Print()
 
         Catch ex As Exception
             clsTTrace.TraceError(ex)
+            MsgBox("没有连接打印机！")
         End Try
 
     End Sub

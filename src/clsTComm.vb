@@ -109,7 +109,6 @@ Public Class clsTComm
                 Dim strLine As String = sr.ReadLine()
                 iCount = Int32.Parse(strLine)
             End If
-            sr.Close()
             Return iCount
         Catch ex As Exception
             clsTTrace.TraceError(ex)

@@ -44,7 +44,6 @@ Public Class clsTBinary
 
         Dim objValue As Object
 
-        Dim ecod As New System.Text.UTF8Encoding()
         Dim tmpIntOut As New FileStream(strFileName, FileMode.Create)
         Dim i As Integer, rowCounti As Integer = dsIn.Tables(0).Rows.Count
         Dim j As Integer, collCounti As Integer = hasFields.Count
@@ -56,8 +55,7 @@ Public Class clsTBinary
                     objValue = tmpdr.Item(hasFields(j))
                     If objValue.GetType Is Type.GetType("System.String") Then
                         Dim strx As String = CStr(objValue)
-                        Dim chrx(hasFieldsLen(j)) As Char
-                        chrx = Left(strx, hasFieldsLen(j)).PadRight(hasFieldsLen(j)).ToCharArray
+                        Dim chrx() As Char = Left(strx, hasFieldsLen(j)).PadRight(hasFieldsLen(j)).ToCharArray
                         Dim ebyte() As Byte
                         For k = 0 To chrx.Length - 1
                             ebyte = BitConverter.GetBytes(chrx(k))
@@ -81,13 +79,11 @@ Public Class clsTBinary
         End Try
     End Sub
     Public Function GetBinFileToDataset(ByVal strFileName As String, ByVal dsIn As DataSet, ByVal hasFields As Hashtable, ByVal hasFieldsLen As Hashtable) As DataSet
-        Dim ecod As New System.Text.UTF8Encoding()
         Dim tempByte(100) As Byte
         Dim tempChar() As Char
         Dim tmpIntIn As FileStream
         Dim tmpCol As DataColumn
         Dim tempVal As Object = Nothing
-        Dim readInt As Integer
         Dim j As Integer
         tmpIntIn = New FileStream(strFileName, FileMode.Open)
         Dim collCounti As Integer = hasFields.Count, k As Integer
@@ -100,33 +96,33 @@ Public Class clsTBinary
                         ReDim tempChar(hasFieldsLen(j) - 1)
                         For k = 0 To hasFieldsLen(j) - 1
                             Dim charByte(1) As Byte
-                            readInt = tmpIntIn.Read(charByte, 0, 2)
+                            tmpIntIn.Read(charByte, 0, 2)
                             tempChar(k) = BitConverter.ToChar(charByte, 0)
                         Next
                         tempVal = New String(tempChar)
                     ElseIf tmpCol.DataType.Name = "DateTime" Then
-                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                         tempVal = DateTime.FromOADate(BitConverter.ToDouble(tempByte, 0))
                     ElseIf tmpCol.DataType.Name = "Decimal" Then
-                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                         tempVal = BitConverter.ToSingle(tempByte, 0)
                     ElseIf tmpCol.DataType.Name = "Int16" Then
-                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                         tempVal = BitConverter.ToInt16(tempByte, 0)
                     ElseIf tmpCol.DataType.Name = "Int32" Then
-                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                         tempVal = BitConverter.ToInt32(tempByte, 0)
                     ElseIf tmpCol.DataType.Name = "Int64" Then
-                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                         tempVal = BitConverter.ToInt64(tempByte, 0)
                     ElseIf tmpCol.DataType.Name = "Boolean" Then
-                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                         tempVal = BitConverter.ToBoolean(tempByte, 0)
                     ElseIf tmpCol.DataType.Name = "Double" Then
-                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                         tempVal = BitConverter.ToDouble(tempByte, 0)
                     ElseIf tmpCol.DataType.Name = "Single" Then
-                        readInt = tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
+                        tmpIntIn.Read(tempByte, 0, hasFieldsLen(j))
                         tempVal = BitConverter.ToSingle(tempByte, 0)
                     Else
 

@@ -275,14 +275,11 @@ Public Class clsTChFileStr
             Return Nothing
         End If
 
-        Dim strPathN As String = strPath.Trim
-
         Dim hasDirs As New Hashtable
         Dim index As Integer = 0
         Dim retHT As New Hashtable
         '获取目标路径的全部子目录信息
         Dim strPat As String = strPattern.ToUpper
-        Dim intRow As Integer = 0
         hasDirs = GetAllDirs(strPath, hasDirs)
 
         For index = 0 To hasDirs.Count - 1
@@ -324,8 +321,6 @@ Public Class clsTChFileStr
         If strPath.Trim.Length = 0 Then
             Return Nothing
         End If
-
-        Dim strPathN As String = strPath.Trim
 
         Dim hasDirs As New Hashtable
         Dim index As Integer = 0

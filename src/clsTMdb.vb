@@ -89,7 +89,6 @@ Public Class clsTMdb
     'this function can use for insert,update, and delete
     Public Function ExecuteSQL(ByVal strSQL As String) As Integer
         Dim intRecords As Integer
-        Dim strErr As String
         'From our Adapter, we reference the Select Command
         '   (which in turn references our Connection object)
         If cnnData.ConnectionString = "" Then Return Nothing
@@ -108,7 +107,6 @@ Public Class clsTMdb
         Catch ex As Exception
             clsTTrace.TraceWarning("Error:ExecuteSQL" & ex.Message & ":" & strSQL)
             intRecords = -1
-            strErr = ex.Message
 
         Finally
 
@@ -125,7 +123,6 @@ Public Class clsTMdb
 
     Public Function ExecuteSQLs(ByVal strSQLs As ArrayList) As Integer
         Dim intRecords As Integer = 0
-        Dim strErr As String
         'From our Adapter, we reference the Select Command
         '   (which in turn references our Connection object)
         If cnnData.ConnectionString = "" Then Return Nothing
@@ -158,7 +155,6 @@ Public Class clsTMdb
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             intRecords = -1
-            strErr = ex.Message
 
         Finally
 

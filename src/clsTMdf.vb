@@ -3,7 +3,6 @@ Imports System.Data.SqlClient
 
 Public Class clsTMdf
     Private cmdExeProc As SqlCommand
-    Private dsTemp As DataSet
     Private cmdSelect As SqlCommand
     Private cmdInsert As SqlCommand
     Private cmdUpdate As SqlCommand
@@ -22,7 +21,6 @@ Public Class clsTMdf
         cmdSelect = New SqlCommand
         cmdUpdate = New SqlCommand
         cmdExeProc = New SqlCommand()
-        dsTemp = New DataSet()
 
         dapData.DeleteCommand = cmdDelete
         dapData.InsertCommand = cmdInsert
@@ -94,7 +92,6 @@ Public Class clsTMdf
     Public Function ExecuteSQL(ByVal strSQL As String) As Integer
         Dim RowAffected As Integer
         If (cnnData.ConnectionString = "") Then Return Nothing
-        Dim cmdwk As New SqlCommand(strSQL, cnnData)
         cmdInsert.CommandText = strSQL
         Try
             cnnData.Open()
@@ -102,8 +99,6 @@ Public Class clsTMdf
         Catch we As Exception
             clsTTrace.TraceError(we)
             RowAffected = -1
-            Dim TStr As String
-            TStr = we.Message
         Finally
             cnnData.Close()
         End Try
@@ -117,7 +112,6 @@ Public Class clsTMdf
         Dim RowAffected As Integer = 0
         If (cnnData.ConnectionString = "") Then Return Nothing
         Dim strSql As String
-        Dim strTemp As String
         Try
             If cnnData.State = ConnectionState.Closed Then
                 cnnData.Open()
@@ -135,7 +129,6 @@ Public Class clsTMdf
         Catch we As Exception
             clsTTrace.TraceError(we)
             RowAffected = -1
-            strTemp = we.Message
         Finally
 
             cnnData.Close()

@@ -3,7 +3,6 @@ Imports System.Data.Odbc
 
 Public Class clsTOdbc
     Private cmdExeProc As OdbcCommand
-    Private dsTemp As DataSet
     Private cmdSelect As OdbcCommand
     Private cmdInsert As OdbcCommand
     Private cmdUpdate As OdbcCommand
@@ -22,7 +21,6 @@ Public Class clsTOdbc
         cmdSelect = New OdbcCommand
         cmdUpdate = New OdbcCommand
         cmdExeProc = New OdbcCommand()
-        dsTemp = New DataSet()
 
         dapData.DeleteCommand = cmdDelete
         dapData.InsertCommand = cmdInsert
@@ -71,7 +69,6 @@ Public Class clsTOdbc
 
         If (cnnData.ConnectionString = "") Then Return Nothing
 
-        Dim cmdwk As New OdbcCommand(strSQL, cnnData)
         cmdInsert.CommandText = strSQL
         Try
             cnnData.Open()
@@ -79,8 +76,6 @@ Public Class clsTOdbc
         Catch we As Exception
             clsTTrace.TraceError(we)
             RowAffected = -1
-            Dim TStr As String
-            TStr = we.Message
         Finally
             cnnData.Close()
         End Try

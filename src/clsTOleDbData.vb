@@ -164,14 +164,12 @@ Public Class clsTOleDbData
     Public Function ExecuteSQL(ByVal strSQL As String) As Integer
         If cnnData.ConnectionString = "" Then Exit Function
 
-        Dim cmdExec As New OleDbCommand(strSQL, cnnData)
         cmdInsert.CommandText = strSQL
         Try
             cnnData.Open()
             Return cmdInsert.ExecuteNonQuery
         Catch ex As Exception
             clsTTrace.TraceError(ex)
-            Dim ErrStr As String = ex.Message
             Return -1
         Finally
             cnnData.Close()
@@ -183,7 +181,6 @@ Public Class clsTOleDbData
         If cnnData.ConnectionString = "" Then Exit Function
 
         Dim strsql As String
-        Dim errStr As String
         Try
             If cnnData.State = ConnectionState.Closed Then cnnData.Open()
             For Each strsql In strSQLs
@@ -198,7 +195,6 @@ Public Class clsTOleDbData
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             ExecuteSQLs = -1
-            errStr = ex.Message
             Exit Function
         Finally
             cnnData.Close()

@@ -18,7 +18,6 @@ Public Class clsTPosPrint
     Private Const GENERIC_WRITE As Integer = &H40000000
     Private Const OPEN_EXISTING As Integer = 3
     Private Const FILE_ATTRIBUTE_NORMAL As Integer = &H80
-    Private yhflag As Integer = 0
     Private strPrint As String = ""
     Private pd As PrintDocument
     Private PrintFontL1 As Font '行1打印字体

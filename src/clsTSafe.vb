@@ -12,13 +12,12 @@ Public Class clsTSafe
     Public Function GetUser() As String
 
         Dim username As String
-        Dim retval As Integer
         Dim bufflength As Integer
         Dim user As String
 
         bufflength = 25
-        username = New String(Chr(32), 25)
-        retval = GetUserName(username, bufflength)
+        username = New String(Chr(32), bufflength)
+        GetUserName(username, bufflength)
 
         user = Microsoft.VisualBasic.Left(username, InStr(username, Chr(0)) - 1)
 

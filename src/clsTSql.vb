@@ -113,7 +113,6 @@ Partial Public Class clsTSql
 
     Public Function ExecuteProc(ByVal strSQL As String) As Integer
         Dim rlt As Integer
-        Dim strMsg As String
         '如果没连接,回传0
         If cnnData.ConnectionString = "" Then
             Exit Function
@@ -134,7 +133,6 @@ Partial Public Class clsTSql
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             rlt = -1
-            strMsg = ex.Message
         Finally
             cnnData.Close()
         End Try
@@ -145,7 +143,6 @@ Partial Public Class clsTSql
 
     Public Function ExecuteSQL(ByVal strSQL As String) As Integer
         Dim rlt As Integer
-        Dim strMsg As String
         '如果没连接,回传0
         If cnnData.ConnectionString = "" Then
             Exit Function
@@ -162,7 +159,6 @@ Partial Public Class clsTSql
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             rlt = -1
-            strMsg = ex.Message
         Finally
             cnnData.Close()
         End Try
@@ -172,7 +168,6 @@ Partial Public Class clsTSql
 
     Public Function ExecuteSQLs(ByVal strSQLs As ArrayList) As Integer
         Dim rlt As Integer = 0
-        Dim strMsg As String
         '如果没连接,回传0
         If cnnData.ConnectionString = "" Then
             Exit Function
@@ -199,7 +194,6 @@ Partial Public Class clsTSql
         Catch ex As Exception
             clsTTrace.TraceError(ex)
             rlt = -1
-            strMsg = ex.Message
         Finally
             cnnData.Close()
         End Try

@@ -43,10 +43,9 @@ Public Class clsTUrlData
         Dim strUrlStr, strUrlTableStr As String
         Dim alMyUrlTable As New ArrayList
 
-        Dim strMyurlTableStr, strUrlstartstr, strUrlstartstr1 As String
-        Dim lengthurl, positionstart, positionend As Integer
+        Dim strMyurlTableStr, strUrlstartstr As String
+        Dim lengthurl, positionstart As Integer
 
-        Dim lengthurlstart, lengthurlstart1, lengthstart As Integer
         strUrlStr = GetUrlTableStr(strUrl, strstart)
 
         strUrlstartstr = strUrlStr.ToLower
@@ -86,9 +85,8 @@ Public Class clsTUrlData
         Dim alTableRowCol As New ArrayList
 
         Dim i As Integer
-        Dim j As Integer
         dsIn.Tables(0).Rows.Clear()
-        Dim i1, i2, i3 As Integer
+        Dim i1, i2 As Integer
 
         alTableRow = GetTableRow(strTableValue)
         ' Text without rows, such as what follows the last table, adds nothing.
@@ -153,7 +151,7 @@ Public Class clsTUrlData
     End Function
     Private Function GetTableRowCol(ByVal strTablValueRow As String) As ArrayList
         Dim table, table1 As String
-        Dim Firstpo, lastpo, therowcol, thecol As Integer
+        Dim Firstpo, lastpo, therowcol As Integer
         Dim alTableRowCol As New ArrayList
         table = "<td"
         table1 = "</td>"

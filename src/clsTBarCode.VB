@@ -4,20 +4,20 @@ Public Class clsTBarCode
     Private _height As Integer
     Private _width As Integer
     Private _mode As BarCodeMode
-    Private Left() As String = {"0001101", "0011001", "0010011", "0111101", "0100011", _
+    Private LeftPatterns() As String = {"0001101", "0011001", "0010011", "0111101", "0100011", _
                                "0110001", "0101111", "0111011", "0110111", "0001011"}
-    Private Rght() As String = {"1110010", "1100110", "1101100", "1000010", "1011100", _
+    Private RightPatterns() As String = {"1110010", "1100110", "1101100", "1000010", "1011100", _
                                "1001110", "1010000", "1000100", "1001000", "1110100"}
     Public Sub New()
     End Sub
     Public Sub SetBarCodePara(ByVal strCode As String, _
                               ByVal iHeight As Integer, _
                               ByVal iWidth As Integer, _
-                              ByVal strMode As BarCodeMode)
+                              ByVal mode As BarCodeMode)
         _code = strCode
         _height = iHeight
         _width = iWidth
-        _mode = strMode
+        _mode = mode
     End Sub
     Public Sub PrintUpcText(ByVal graph As Graphics, ByVal code As String)
         graph.FillRectangle(Brushes.White, 8, 18, 41, 9)
@@ -70,7 +70,7 @@ Public Class clsTBarCode
         Dim ch As Char
         For Each patternchar In code1
             patternindex = Val(patternchar)
-            strPattern = Left(patternindex)
+            strPattern = LeftPatterns(patternindex)
             For Each ch In strPattern
                 If ch = "1" Then
                     graph.DrawLine(Pens.Black, x, y, x, lowerpos)
@@ -91,7 +91,7 @@ Public Class clsTBarCode
         x += 1
         For Each patternchar In code2
             patternindex = Val(patternchar)
-            strPattern = Rght(patternindex)
+            strPattern = RightPatterns(patternindex)
             For Each ch In strPattern
                 If ch = "1" Then
                     graph.DrawLine(Pens.Black, x, y, x, lowerpos)

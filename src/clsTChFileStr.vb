@@ -283,11 +283,11 @@ Public Class clsTChFileStr
         hasDirs = GetAllDirs(strPath, hasDirs)
 
         For index = 0 To hasDirs.Count - 1
-            Dim strPathXX As String = hasDirs.Item(index)
+            Dim strPathFolder As String = hasDirs.Item(index)
 
             '将遍历得到的子目录输出
             Try
-                Dim strFiles() As String = Directory.GetFiles(strPathXX)
+                Dim strFiles() As String = Directory.GetFiles(strPathFolder)
 
                 For Each strFile As String In strFiles
                     If strFile.ToUpper.EndsWith(strPat) Then
@@ -336,12 +336,12 @@ Public Class clsTChFileStr
             Dim strFiles() As String = Directory.GetFiles(hasDirs.Item(index))
 
             For Each strXFile As String In strFiles
-                Dim strFile As String
-                strFile = strXFile.ToUpper
+                Dim strUpperFile As String
+                strUpperFile = strXFile.ToUpper
                 Select Case strPosType
                     '右侧为匹配位置
                     Case EStrPosType.EndPos
-                        If strFile.EndsWith(strOldFileStr.ToUpper) Then
+                        If strUpperFile.EndsWith(strOldFileStr.ToUpper) Then
                             Dim strNewFName As String
                             ' Example: "C:\A\x.txt" with old ".TXT" and new ".bak" becomes
                             ' "C:\A\x.bak".
@@ -357,7 +357,7 @@ Public Class clsTChFileStr
 
                         '中间为匹配位置
                     Case EStrPosType.MidPos
-                        If strFile.IndexOf(strOldFileStr.ToUpper) >= 0 Then
+                        If strUpperFile.IndexOf(strOldFileStr.ToUpper) >= 0 Then
                             Dim strNewFName As String
                             strNewFName = Replace(strXFile, strOldFileStr, strNewFileStr, _
                                                   Compare:=CompareMethod.Text)
@@ -367,7 +367,7 @@ Public Class clsTChFileStr
 
                         '左侧为匹配位置
                     Case EStrPosType.StartPos
-                        If strFile.StartsWith(strOldFileStr.ToUpper) Then
+                        If strUpperFile.StartsWith(strOldFileStr.ToUpper) Then
                             Dim strNewFName As String
                             strNewFName = Replace(strXFile, strOldFileStr, strNewFileStr, _
                                                   Compare:=CompareMethod.Text)
@@ -449,7 +449,7 @@ Public Class clsTChFileStr
         Dim intRet As Integer
         Dim strPara As String
         Dim strTypeStr As String
-        Dim int_Ret As Integer
+        Dim intPara As Integer
         Dim strNameArFin As String
 
         While sr.Peek >= 0
@@ -466,8 +466,8 @@ Public Class clsTChFileStr
 
             lineIS = lineIS.Replace("  ", " ")
 
-            ' Every underscore is dropped, including those inside names, so "int_Ret" is listed as
-            ' "INTRET".
+            ' Every underscore is dropped, including those inside names, so "str_Name" is listed as
+            ' "STRNAME".
             lineIS = lineIS.Replace("_", "")
             lineIS = lineIS.Replace(vbCrLf, "")
 
@@ -485,8 +485,8 @@ Public Class clsTChFileStr
                     strPara = lineIS.Substring(intStart + 1, intEnd - intStart - 1)
                     If strPara.Length > 0 Then
                         Dim strParaNameArr() As String = strPara.Split(Char.Parse(","))
-                        For int_Ret = 0 To strParaNameArr.Length - 1
-                            strTypeStr = strParaNameArr(int_Ret).ToUpper.Trim
+                        For intPara = 0 To strParaNameArr.Length - 1
+                            strTypeStr = strParaNameArr(intPara).ToUpper.Trim
                             '移除参数字符串中的ByVal,ByRef,Optional
                             strTypeStr = strTypeStr.Replace("BYVAL", "").Trim
                             strTypeStr = strTypeStr.Replace("BYREF", "").Trim
@@ -498,7 +498,7 @@ Public Class clsTChFileStr
                                 strTypeStr = strTypeStr.Trim & ": "
                             End If
                             strTypeStr = strTypeStr.Trim & ": "
-                            strParaNameArr(int_Ret) = strTypeStr
+                            strParaNameArr(intPara) = strTypeStr
                         Next
 
                         '将存储了不带类型的参数数组中的元素串连接起来

@@ -11,7 +11,7 @@ Public Class clsTMdf
     Public cnnData As SqlConnection
     Public TempPath As String
     Public SavePath As String
-    Private clsComm1 As clsTComm
+    Private clsComm As clsTComm
 
     Public Sub New()
         cnnData = New SqlConnection()
@@ -34,7 +34,7 @@ Public Class clsTMdf
         cmdExeProc.Connection = cnnData
 
         TempPath = System.IO.Path.GetTempPath
-        clsComm1 = New clsTComm()
+        clsComm = New clsTComm()
     End Sub
 
     Sub ConnToSQLServer(ByVal strServerName As String, ByVal strCatalog As String, ByVal strUserId As String, ByVal strPassword As String)
@@ -166,18 +166,18 @@ Public Class clsTMdf
         If cnnData.ConnectionString <> "" Then
             cnnIn.ConnectionString = cnnData.ConnectionString
         End If
-        Dim SelectbkCommandText As String
-        SelectbkCommandText = dapIn.SelectCommand.CommandText
+        Dim strSQL As String
+        strSQL = dapIn.SelectCommand.CommandText
         Dim strSelect As String = dapIn.SelectCommand.CommandText
         If (TopN > 0) Then
-            SelectbkCommandText = Replace(SelectbkCommandText, "SELECT", "SELECT TOP " + TopN.ToString, 1, 1, CompareMethod.Text)
+            strSQL = Replace(strSQL, "SELECT", "SELECT TOP " + TopN.ToString, 1, 1, CompareMethod.Text)
         End If
         If strWhere <> "" Then
-            SelectbkCommandText = SelectbkCommandText + " where " + strWhere
+            strSQL = strSQL + " where " + strWhere
         End If
 
         Try
-            dapIn.SelectCommand.CommandText = SelectbkCommandText
+            dapIn.SelectCommand.CommandText = strSQL
             cnnIn.Open()
 
             dapIn.Fill(dsIn)
@@ -209,12 +209,12 @@ Public Class clsTMdf
     End Function
 
     Public Function GetCZID(ByVal sTypeNum As String) As String
-        Return clsComm1.GetCZID(sTypeNum)
+        Return clsComm.GetCZID(sTypeNum)
     End Function
 
 
     Public Function GetCZID(ByVal sTypeNum As String, ByVal iAdd As Integer) As String
-        Return clsComm1.GetCZID(sTypeNum, iAdd)
+        Return clsComm.GetCZID(sTypeNum, iAdd)
     End Function
 
 

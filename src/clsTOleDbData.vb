@@ -14,7 +14,7 @@ Public Class clsTOleDbData
 
     Public TempPath As String
     Public SavePath As String
-    Dim clsComm1 As clsTComm
+    Dim clsComm As clsTComm
 
     Sub New()
         dapData.DeleteCommand = cmdDelete
@@ -28,7 +28,7 @@ Public Class clsTOleDbData
         dapData.DeleteCommand.Connection = cnnData
         cmdExeProc.Connection = cnnData
         TempPath = IO.Path.GetTempPath
-        clsComm1 = New clsTComm
+        clsComm = New clsTComm
     End Sub
 
     '连接数据库
@@ -372,7 +372,7 @@ Public Class clsTOleDbData
     End Function
 
     Public Function GetCZID(ByVal sTypeNum As String) As String
-        Return clsComm1.GetCZID(sTypeNum)
+        Return clsComm.GetCZID(sTypeNum)
     End Function
 
     Public Function IsNotNull(ByVal dsIn As DataSet) As Boolean

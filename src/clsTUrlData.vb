@@ -115,79 +115,79 @@ Public Class clsTUrlData
 
     Private Function GetTableRow(ByVal strTablValue As String) As ArrayList
         Dim alTableRow As New ArrayList
-        Dim table, table1 As String
+        Dim strStartTag, strEndTag As String
         Dim Firstpo, lastpo, therow As Integer
         ' Only the row and cell tags are lower-cased, so the cell values keep their case.
         strTablValue = System.Text.RegularExpressions.Regex.Replace(strTablValue, "</?(tr|td|dl|dd)", _
                Function(m) m.Value.ToLower, System.Text.RegularExpressions.RegexOptions.IgnoreCase)
-        table = "<tr"
-        table1 = "</tr>"
-        Firstpo = strTablValue.IndexOf(table)
-        lastpo = strTablValue.IndexOf(table1)
+        strStartTag = "<tr"
+        strEndTag = "</tr>"
+        Firstpo = strTablValue.IndexOf(strStartTag)
+        lastpo = strTablValue.IndexOf(strEndTag)
 
         therow = strTablValue.Length
         Do While Firstpo > 0 And lastpo > Firstpo And lastpo < therow
-            alTableRow.Add(strTablValue.Substring(Firstpo, lastpo - Firstpo + table1.Length))
-            Firstpo = strTablValue.IndexOf("<tr", lastpo + table1.Length)
-            lastpo = strTablValue.IndexOf("</tr>", lastpo + table1.Length)
+            alTableRow.Add(strTablValue.Substring(Firstpo, lastpo - Firstpo + strEndTag.Length))
+            Firstpo = strTablValue.IndexOf("<tr", lastpo + strEndTag.Length)
+            lastpo = strTablValue.IndexOf("</tr>", lastpo + strEndTag.Length)
         Loop
 
         ' <dl> blocks are appended after all <tr> rows, so their order relative to each other is
         ' not kept.
-        table = "<dl"
-        table1 = "</dl>"
-        Firstpo = strTablValue.IndexOf(table)
-        lastpo = strTablValue.IndexOf(table1)
+        strStartTag = "<dl"
+        strEndTag = "</dl>"
+        Firstpo = strTablValue.IndexOf(strStartTag)
+        lastpo = strTablValue.IndexOf(strEndTag)
 
 
         therow = strTablValue.Length
         Do While Firstpo > 0 And lastpo > Firstpo And lastpo < therow
-            alTableRow.Add(strTablValue.Substring(Firstpo, lastpo - Firstpo + table1.Length))
-            Firstpo = strTablValue.IndexOf(table, lastpo + table1.Length)
-            lastpo = strTablValue.IndexOf(table1, lastpo + table1.Length)
+            alTableRow.Add(strTablValue.Substring(Firstpo, lastpo - Firstpo + strEndTag.Length))
+            Firstpo = strTablValue.IndexOf(strStartTag, lastpo + strEndTag.Length)
+            lastpo = strTablValue.IndexOf(strEndTag, lastpo + strEndTag.Length)
         Loop
 
         Return alTableRow
     End Function
     Private Function GetTableRowCol(ByVal strTablValueRow As String) As ArrayList
-        Dim table, table1 As String
+        Dim strStartTag, strEndTag As String
         Dim Firstpo, lastpo, therowcol As Integer
         Dim alTableRowCol As New ArrayList
-        table = "<td"
-        table1 = "</td>"
-        Firstpo = strTablValueRow.IndexOf(table)
-        lastpo = strTablValueRow.IndexOf(table1)
+        strStartTag = "<td"
+        strEndTag = "</td>"
+        Firstpo = strTablValueRow.IndexOf(strStartTag)
+        lastpo = strTablValueRow.IndexOf(strEndTag)
         Dim strcol, strcol1 As String
 
         therowcol = strTablValueRow.Length
         Do While Firstpo > 0 And lastpo > Firstpo And lastpo < therowcol
-            strcol = strTablValueRow.Substring(Firstpo, lastpo - Firstpo + table1.Length)
+            strcol = strTablValueRow.Substring(Firstpo, lastpo - Firstpo + strEndTag.Length)
 
             ' For example, "<td class=x>5</td>" becomes " class=x>5", and cutting after the first
             ' ">" leaves "5".
-            strcol1 = strcol.Replace(table, "").Replace(table1, "")
+            strcol1 = strcol.Replace(strStartTag, "").Replace(strEndTag, "")
             strcol1 = strcol1.Substring(strcol1.IndexOf(">") + 1)
             alTableRowCol.Add(strcol1)
-            Firstpo = strTablValueRow.IndexOf(table, lastpo + table1.Length)
-            lastpo = strTablValueRow.IndexOf(table1, lastpo + table1.Length)
+            Firstpo = strTablValueRow.IndexOf(strStartTag, lastpo + strEndTag.Length)
+            lastpo = strTablValueRow.IndexOf(strEndTag, lastpo + strEndTag.Length)
 
         Loop
 
         ' This matches only a bare "<dd>" with no attributes. After the tags are removed, no ">"
         ' is left, so the whole inner text is kept.
-        table = "<dd>"
-        table1 = "</dd>"
-        Firstpo = strTablValueRow.IndexOf(table)
-        lastpo = strTablValueRow.IndexOf(table1)
+        strStartTag = "<dd>"
+        strEndTag = "</dd>"
+        Firstpo = strTablValueRow.IndexOf(strStartTag)
+        lastpo = strTablValueRow.IndexOf(strEndTag)
         therowcol = strTablValueRow.Length
         Do While Firstpo > 0 And lastpo > Firstpo And lastpo < therowcol
-            strcol = strTablValueRow.Substring(Firstpo, lastpo - Firstpo + table1.Length)
+            strcol = strTablValueRow.Substring(Firstpo, lastpo - Firstpo + strEndTag.Length)
 
-            strcol1 = strcol.Replace(table, "").Replace(table1, "")
+            strcol1 = strcol.Replace(strStartTag, "").Replace(strEndTag, "")
             strcol1 = strcol1.Substring(strcol1.IndexOf(">") + 1)
             alTableRowCol.Add(strcol1)
-            Firstpo = strTablValueRow.IndexOf(table, lastpo + table1.Length)
-            lastpo = strTablValueRow.IndexOf(table1, lastpo + table1.Length)
+            Firstpo = strTablValueRow.IndexOf(strStartTag, lastpo + strEndTag.Length)
+            lastpo = strTablValueRow.IndexOf(strEndTag, lastpo + strEndTag.Length)
 
         Loop
         Return alTableRowCol

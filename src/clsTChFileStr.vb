@@ -1,5 +1,5 @@
 Imports System.IO
-Imports system.text.Encoding
+Imports System.Text.Encoding
 
 Public Class clsTChFileStr
 
@@ -102,7 +102,7 @@ Public Class clsTChFileStr
                 '查找新字符串
                 If intIndex >= 0 And bStrOldFind = True Then
                     ' Only a line at or after the strOldStr line counts. If both are on the same
-                    ' line, the check at 109 rejects it.
+                    ' line, the check after the loop rejects it.
                     bStrNewFinish = True
                     intNewLine = intRow '记录行号
                     intNewIndex = intIndex '记录位置

@@ -26,7 +26,7 @@ Public Class clsTComm
     ''' Uppercase letters and digits match their key codes; lowercase letters do not.
     ''' </summary>
     Public Sub RegisterHotKey(ByVal handle As IntPtr, ByVal strKeyName As String)
-        RegisterHotKey(handle, 0, MOD_CONTROL, Asc(strKeyName)) '//注册快捷引
+        RegisterHotKey(handle, 0, MOD_CONTROL, Asc(strKeyName)) '//注册快捷键
     End Sub
     Public Sub UnRegisterHotKey(ByVal handle As IntPtr)
         ' Id 0 must match the id used in RegisterHotKey.
@@ -37,7 +37,7 @@ Public Class clsTComm
     ''' maximized window comes back as Normal, not maximized.
     ''' </summary>
     Public Sub WndProc(ByRef m As System.Windows.Forms.Message, ByRef f As System.Windows.Forms.Form)
-        If m.Msg = WM_HOTKEY Then '//系统中的所有消息都会首先传入WndProc函哪
+        If m.Msg = WM_HOTKEY Then '//系统中的所有消息都会首先传入WndProc函数
             If f.WindowState <> FormWindowState.Minimized Then
                 f.WindowState = FormWindowState.Minimized
             Else

@@ -279,7 +279,7 @@ Public Class clsTData
 
     End Function
 
-    '转换数据类型zheng到通用类型
+    '转换数据类型从SqlServer到通用类型
     Public Function GetDataTypeMsSql2Ado(ByVal strType As String) As String
 
         Dim strTypeAdo As String = ""

@@ -27,8 +27,6 @@ Public Class clsTPosPrint
     Private PrintFontL4 As Font '行4打印字体
 #End Region
 
-    '转换区域-------------------Start
-
 #Region "Public Functions"
 
     Public Function OpenMoneyBox() As System.Int32

@@ -69,7 +69,7 @@ Public Class clsTSafe
 
         longlength = 255
 
-        sOut = New String(Chr(32), 255)
+        sOut = New String(Chr(32), longlength)
 
         If sIn = "" Then
             Return ""
@@ -131,7 +131,7 @@ Public Class clsTSafe
         Dim sKey As String
 
         sIn = Trim(sIn)
-        sOut = New String(Chr(32), 255)
+        sOut = New String(Chr(32), longlength)
 
         If sIn = "" Then
             Return ""
